@@ -230,14 +230,14 @@ Public Class AppConfig
 
         'Handle the case when no configuraiton file exists
         'in that case we want to create one from defaults
-        If Not IO.Directory.Exists(GlobalFunctions.GetApplicationDataDirectory) Then
-            IO.Directory.CreateDirectory(GlobalFunctions.GetApplicationDataDirectory)
+        If Not IO.Directory.Exists(GlobalFunctions.LocalAppDataPath) Then
+            IO.Directory.CreateDirectory(GlobalFunctions.LocalAppDataPath)
         End If
 
 
         Dim provider = New ConfigurationFileConfigurationProvider(Of AppConfig) With {
             .ConfigurationSection = sectionName,
-            .ConfigurationFile = IO.Path.Combine(GlobalFunctions.GetApplicationDataDirectory, "ApplicationConfig.json"),
+            .ConfigurationFile = IO.Path.Combine(GlobalFunctions.LocalAppDataPath, "ApplicationConfig.json"),
             .EncryptionKey = "YOUR_ENCRYPTION_KEY",
             .PropertiesToEncrypt = ""
         }

@@ -1,8 +1,8 @@
-Imports NorthernApex.Logger
-Imports NorthernApex.Utility
-Imports NorthernApex.RFID.EPCglobal.LLRP
-Imports Impinj = NorthernApex.RFID.Impinj.LLRP
-Imports TDS = NorthernApex.RFID.EPCglobal.TDS
+Imports RenleTro.Logger
+Imports RenleTro.Utility
+Imports RenleTro.RFID.EPCglobal.LLRP
+Imports Impinj = RenleTro.RFID.Impinj.LLRP
+Imports TDS = RenleTro.RFID.EPCglobal.TDS
 
 ''' <summary>
 ''' Runs one control thread that owns all reader I/O. Public methods only enqueue CtrlEvent
@@ -10,7 +10,7 @@ Imports TDS = NorthernApex.RFID.EPCglobal.TDS
 ''' ThreadMain alone.
 ''' </summary>
 Public Class LLRPControl
-    Inherits NorthernApex.Threading.ThreadManager
+    Inherits RenleTro.Threading.ThreadManager
 
     Protected Const ROSPEC_ID As UInteger = 14220UI
     Protected Const DEFAULT_QucikScanInterval As Integer = 4000
@@ -74,6 +74,26 @@ Public Class LLRPControl
     Shared Sub New()
         Impinj.ParameterFactory.Register()
         Impinj.MessageFactory.Register()
+    End Sub
+
+    Public Sub New(IPAddress As String)
+        mIPAddress = IPAddress
+        mCommandQueue = New BlockingQueue(Of CtrlEvent)()
+        mTagEventQueue = New BlockingQueue(Of List(Of TagReportData))()
+        mTxPowerList = New TransmitPowerTable()
+        mRxSensitivityList = New ReceiveSensitivityTable()
+        mProcessIdleOutTimer = New System.Threading.Timer(AddressOf IdleTimerElapsed, Nothing, -1, -1)
+        mQuickScanTimer = New System.Threading.Timer(AddressOf QuickScanTimerElapsed, Nothing, -1, -1)
+        mMusteringStopWatch = New Stopwatch()
+        mRdrCap = New ReaderCapabilities()
+        mConfig = New RFIDMode()
+        mAntennaConfig = New Hashtable()
+        mReadDisabledEvent = New System.Threading.AutoResetEvent(False)
+        mWakeupInterval = DEFAULT_WAKEUP_INTERVAL_MS
+        mQuickScan_Interval_MS = DEFAULT_QucikScanInterval
+        mMusterScan_Interval_MS = DEFAULT_MusterScanInterval
+        mIdle_Interval_MS = DEFAULT_IdleInterval
+        mCurState = CtrlState.Constructed
     End Sub
 
     Public Property IPAddress As String
@@ -1556,6 +1576,7 @@ Public Class LLRPControl
         RunningMusterScan = 4
         Stopped = 5
         Faulted = 6
+        Constructed = 7
     End Enum
 
     Public Enum InventoryFilterType

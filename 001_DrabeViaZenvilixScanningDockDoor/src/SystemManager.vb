@@ -204,6 +204,14 @@ Public Class SystemManager
         Zenvilix128Factory.Register()
     End Sub
 
+    Public Sub New()
+        cb_ReaderStartupExpire = New TimerCallback(AddressOf ReaderStartupTimer_Expired)
+        tmrStackLightOn = New System.Threading.Timer(AddressOf tmrStackLightOn_Callback, Nothing, Timeout.Infinite, Timeout.Infinite)
+        StnAntenna = New Dictionary(Of String, String)
+        StnAntennas = New ArrayList
+        mCIDs_Tids_Antens = New List(Of String)
+    End Sub
+
 #End Region
 
 
@@ -937,7 +945,7 @@ Public Class SystemManager
     ''' <summary>
     ''' VB array bounds are inclusive, so this holds 11 elements, indices 0 to 10.
     ''' </summary>
-    Protected Shared mAntConfigs() As AntennaConfig = New AntennaConfig(10) {}
+    Protected Shared mAntConfigs() As LLRPControl.AntennaConfig = New LLRPControl.AntennaConfig(10) {}
 
     Protected Shared mTagMgrs() As TagManager
 
@@ -1246,7 +1254,7 @@ Public Class SystemManager
     End Sub
 
 
-    Protected Sub HandleReaderSettingsChanged(ByVal Config As AntennaConfig)
+    Protected Sub HandleReaderSettingsChanged(ByVal Config As LLRPControl.AntennaConfig)
 
         AppLogger.LogMsgUncond(LogLevel.LEV_TRACE, "SystemManager.HandleReaderSettingsChanged Event")
         ' The configuration is written before reading is disabled for up to 1500 ms and the
@@ -1360,7 +1368,7 @@ Public Class SystemManager
 
                                 End If
 
-                                If mCoreCtrl.LogObservation(TagObs) Then
+                                If LogObservation(Tag, TagObs) Then
 
                                     ' The key is "<TID>,<portal>". The first successful log for a
                                     ' pair adds it to the list; later successes for the same pair
@@ -1718,27 +1726,35 @@ Public Class SystemManager
 
             AppLogger.LogMsgUncond(LogLevel.LEV_TRACE, "SystemManager.LogObservation to mCoreCtrl for stationname: {0}", mCoreCurrStation.Name)
 
-            If mCoreCtrl.LogObservation(TagObs) Then
-                ' Only stations whose name contains "Walk_Thru" blink. Antenna 1 uses OUTPUT0 for
-                ' entry; any other antenna uses OUTPUT3 for exit.
-                If mCoreCurrStation.Name.Contains("Walk_Thru") Then
-                    If Tag.Antenna = 1 Then
-                        AppLogger.LogMsgUncond(LogLevel.LEV_TRACE, "SystemManager.LogObservation().Fire Antenna 1 On --> EnterIsOff")
-                        ' The blink is queued, so it is acted on only if the station is Running
-                        ' when the event is dequeued.
-                        Me.SendEvent(New SysEvent(SysEventCode.BlinkWalkThru, CInt(OUTPUTS.OUTPUT0)))
-                    Else
-                        AppLogger.LogMsgUncond(LogLevel.LEV_TRACE, "SystemManager.LogObservation().Fire Antenna 2 Off --> ExitIsOff")
-                        Me.SendEvent(New SysEvent(SysEventCode.BlinkWalkThru, CInt(OUTPUTS.OUTPUT3)))
-                    End If
-                End If
-            End If
+            LogObservation(Tag, TagObs)
 
         Catch ex As Exception
             AppLogger.LogMsgUncond(LogLevel.LEV_WARN, "SystemManager.LogObservation Error {0}", ex.Message)
         End Try
 
     End Sub
+
+    Protected Function LogObservation(ByVal Tag As LLRPControl.TagActivity, TagObs As Observation) As Boolean
+
+        If mCoreCtrl.LogObservation(TagObs) Then
+            ' Only stations whose name contains "Walk_Thru" blink. Antenna 1 uses OUTPUT0 for
+            ' entry; any other antenna uses OUTPUT3 for exit.
+            If mCoreCurrStation.Name.Contains("Walk_Thru") Then
+                If Tag.Antenna = 1 Then
+                    AppLogger.LogMsgUncond(LogLevel.LEV_TRACE, "SystemManager.LogObservation().Fire Antenna 1 On --> EnterIsOff")
+                    ' The blink is queued, so it is acted on only if the station is Running
+                    ' when the event is dequeued.
+                    Me.SendEvent(New SysEvent(SysEventCode.BlinkWalkThru, CInt(OUTPUTS.OUTPUT0)))
+                Else
+                    AppLogger.LogMsgUncond(LogLevel.LEV_TRACE, "SystemManager.LogObservation().Fire Antenna 2 Off --> ExitIsOff")
+                    Me.SendEvent(New SysEvent(SysEventCode.BlinkWalkThru, CInt(OUTPUTS.OUTPUT3)))
+                End If
+            End If
+            Return True
+        End If
+        Return False
+
+    End Function
 
 #End Region
 
