@@ -72,7 +72,7 @@ Partial Public Class Zenvilix128
     Private Const cR As String = "(52)"
     Private Const cS As String = "(09)" ' Used for Sort = 1 (grouping) as well
 
-    Private Const cR2oct As String = "[1][2][0-7]|[1][0-1][0-9]|[1-9][0-9]|[0][0][1-9]" ' 12 - 199, 10 - 129
+    Private Const cR2oct As String = "(?:[1][2][0-7]|[1][0-1][0-9]|[1-9][0-9]|[0][0][1-9])" ' 12 - 199, 10 - 129
 
     Private Const cRAlpha = "[0-3]"
 
@@ -192,7 +192,7 @@ Partial Public Class Zenvilix128
     Public Overloads Function IsValid() As Boolean
         Dim Valid As Boolean = IsIdTypeValid(MyBase.GetEPCField("Id Type", 36, 30, MinIDType, MaxIDType))
         If Valid Then
-            IsUnitIdValid(MyBase.GetEPCField("Unit Id", 0, 29))
+            Valid = IsUnitIdValid(MyBase.GetEPCField("Unit Id", 29, 0))
         End If
         Return Valid
     End Function
@@ -202,17 +202,17 @@ Partial Public Class Zenvilix128
             Return Nothing
         End If
 
-        ' Expects one PC word followed by six EPC words.
-        If Data.Length <> 7 Then
+        ' Expects one PC word followed by eight EPC words.
+        If Data.Length <> 9 Then
             ' Not the right length
             Return Nothing
         End If
 
         ' Break out the EPC Memory into the PC and the tag data
         Dim Gen2PC = Data(0)
-        ' Drops the PC word. The six words that follow must also pass the length check in the
+        ' Drops the PC word. The eight words that follow must also pass the length check in the
         ' overload below.
-        Dim TagData() As UShort = ArrayEx.GetSubset(Data, 1, 6)
+        Dim TagData() As UShort = ArrayEx.GetSubset(Data, 1, 8)
         Return TryConvertTagDataToZenvilix128(Gen2PC, TagData)
     End Function
 
@@ -221,7 +221,7 @@ Partial Public Class Zenvilix128
             Return Nothing
         End If
 
-        If EPCData.Length <> 6 Then
+        If EPCData.Length <> 8 Then
             ' Not the right length
             Return Nothing
         End If
@@ -264,7 +264,7 @@ Partial Public Class Zenvilix128
     Public Shared Function TryConvertTagDataToEPCEncoding(ByVal Gen2PC As UShort, ByVal EPCData() As UShort) As EPCEncoding
         Try
             ' Four hex digits for the PC, then four per data word with no separator. One PC
-            ' plus six words gives 28 digits.
+            ' plus eight words gives 36 digits.
             Dim DataHex As String = Gen2PC.ToString("X4") & "" & ArrayEx.AsString(EPCData, "X4", "")
             Dim Encoding As EPCEncoding = Nothing
             ' The Boolean result is not checked. Callers see whatever Encoding holds
@@ -301,8 +301,8 @@ Partial Public Class Zenvilix128
         ' Widens the short "zenvilix-128:" form to the full URN. This match is case sensitive,
         ' unlike the (?i) prefix in UriRegexPatternTag.
         If Regex.IsMatch(Uri, "^zenvilix-128:") Then
-            ' Add the URN prefix
-            Uri = UriRegexPatternPrefix & Uri
+            ' Replace the short prefix with the URN prefix
+            Uri = Regex.Replace(Uri, "^zenvilix-128:", UriRegexPatternPrefix)
         End If
         If Regex.Match(Uri, UriRegexPatternTag).Success Then
             ' Splitting the full URN on ":" gives "urn", "mellelio", "tag", "zenvilix-128" and
