@@ -206,7 +206,7 @@ Public Class SystemManager
 
     Public Sub New()
         cb_ReaderStartupExpire = New TimerCallback(AddressOf ReaderStartupTimer_Expired)
-        tmrStackLightOn = New System.Threading.Timer(AddressOf tmrStackLightOn_Callback, Nothing, Timeout.Infinite, Timeout.Infinite)
+        tmrStackLightOn = New System.Threading.Timer(New TimerCallback(AddressOf tmrStackLightOn_Callback), Nothing, Timeout.Infinite, Timeout.Infinite)
         StnAntenna = New Dictionary(Of String, String)
         StnAntennas = New ArrayList
         mCIDs_Tids_Antens = New List(Of String)
