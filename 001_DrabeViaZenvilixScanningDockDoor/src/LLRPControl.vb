@@ -372,6 +372,7 @@ Public Class LLRPControl
     ''' </summary>
     Public Function DisableReadWithWait(Optional Timeout_ms As Integer = 1500) As Boolean
         Dim result As Boolean = False
+        mReadDisabledEvent.Reset()
         DisableRead()
         If mReadDisabledEvent.WaitOne(Timeout_ms, False) Then
             result = True
@@ -521,6 +522,8 @@ Public Class LLRPControl
                     mQuickScan_TagCount = 0
                     If HandleEnableRead() Then
                         AppLogger.LogMsgUncond(LogLevel.Debug, "", mQuickScan_Interval_MS.ToString(), mIdle_Interval_MS.ToString())
+                        ChangeState(CtrlState.RunningQuickScan)
+                        mQuickScanTimer.Change(mQuickScan_Interval_MS, -1)
                     Else
                         AppLogger.LogMsgUncond(LogLevel.Error, "")
                         ChangeState(CtrlState.Faulted)
@@ -564,6 +567,7 @@ Public Class LLRPControl
                 If HandleDisableRead() Then
                     mReadEnabled = False
                     ChangeState(CtrlState.Idle)
+                    mReadDisabledEvent.Set()
                 Else
                     AppLogger.LogMsgUncond(LogLevel.Error, "")
                     ChangeState(CtrlState.Faulted)
