@@ -90,6 +90,15 @@ Public Class LLRPControlTests
     End Sub
 
     <Fact>
+    Public Sub ChangeAntennaConfigAddsAROSpecWithTheEnabledAntennas()
+        mCtrl.SetAntennaConfiguration(3, True, 25, -60)
+        mCtrl.SetAntennaConfiguration(1, False, 30, -70)
+        mCtrl.ChangeAntennaConfig()
+        Assert.True(mReader.WaitFor("reader: ADD_ROSPEC 14220 antennas 2,3 tid on", 3000))
+        Assert.False(mReader.WaitFor("reader: ENABLE_ROSPEC", 500))
+    End Sub
+
+    <Fact>
     Public Sub ClearFilterDropsARepeatTIDAndNoneReportsIt()
         mCtrl.Read(LLRPControl.CtrlEventId.EnableRead, LLRPControl.InventoryFilterType.None)
         Assert.True(WaitUntil(Function() LineCount("reader: ENABLE_ROSPEC 14220") = 1, 3000))

@@ -6,6 +6,8 @@ Public Class SettingsTests
     ' App reads its file once per process, so the recovery runs in an application domain of its own.
     <Fact>
     Public Sub UnreadableFileIsMovedAsideAndDefaultsWritten()
+        Dim SettingsFile As String = IO.Path.Combine(GlobalFunctions.LocalAppDataPath, "ApplicationConfig.json")
+        Dim SavedSettings As String = If(IO.File.Exists(SettingsFile), IO.File.ReadAllText(SettingsFile), Nothing)
         Dim Domain As AppDomain = AppDomain.CreateDomain("settings", Nothing, AppDomain.CurrentDomain.SetupInformation)
         Try
             Domain.DoCallBack(AddressOf LoadFromUnreadableFile)
@@ -17,6 +19,7 @@ Public Class SettingsTests
             IO.File.Delete(Moved)
         Finally
             AppDomain.Unload(Domain)
+            If SavedSettings IsNot Nothing Then IO.File.WriteAllText(SettingsFile, SavedSettings)
         End Try
     End Sub
 

@@ -27,6 +27,9 @@ Public Class StationTests
 
     Private Reader, Board, Core As StandIn
     Private Mgr As TestManager
+    ' The station writes its settings file: the tests put back what was there.
+    Private ReadOnly SettingsFile As String = IO.Path.Combine(GlobalFunctions.LocalAppDataPath, "ApplicationConfig.json")
+    Private ReadOnly SavedSettings As String = If(IO.File.Exists(SettingsFile), IO.File.ReadAllText(SettingsFile), Nothing)
 
     Private Sub Start(Optional StationName As String = "Dock_Door_1", Optional Key As String = "37017091234002237185286")
         Dim Station As New StationData With {.ActivationKey = Key, .StationName = StationName, .DuplicateTime = 1,
@@ -43,6 +46,9 @@ Public Class StationTests
         App.Configuration.UserG400 = True
         App.Configuration.G400IPAddress = "127.0.0.1"
         App.Configuration.G400IPPort = 15220
+        App.Configuration.RFID_ReaderMode = "MaxMiller"
+        App.Configuration.RFID_SearchMode = "Dual_Target"
+        App.Configuration.RFID_Session = "Session2"
         SystemManager.mCoreCtrl = Nothing
         Mgr = New TestManager()
         Mgr.Start()
@@ -79,6 +85,7 @@ Public Class StationTests
         Reader.Stop()
         Board.Stop()
         Core.Stop()
+        If SavedSettings Is Nothing Then IO.File.Delete(SettingsFile) Else IO.File.WriteAllText(SettingsFile, SavedSettings)
     End Sub
 
     <Fact>
@@ -106,6 +113,7 @@ Public Class StationTests
     Public Sub TagsAreLoggedAtTheCoreOncePerDuplicateTime()
         StartRunning()
         Assert.True(Core.WaitFor("station status Dock_Door_1", 1000))
+        Assert.True(Reader.WaitFor("antennas 1,2 tid on power 30.00,30.00 dBm mode 4 session 2 search Dual_Target", 1000))
         DirectCast(Reader, ReaderStandIn).SeeTag(ZenvilixTag)
         Assert.True(Core.WaitFor("antenna 1 portal Dock_1_In TID", 5000))
         Assert.Contains("EPC 41080000000000000000000000008000000F IdType 2 UnitId 15 RSSI -55", LastLine(Core, "observation"))
