@@ -807,10 +807,10 @@ Namespace RFID.EPCglobal.LLRP
 #End Region
 
     ''' <summary>
-    ''' The reader's transmit power levels in LLRP's own unit, hundredths of a dBm (3000 = 30.00 dBm), by table
-    ''' index; callers ask in dBm and get the closest level the reader has.
+    ''' A table of the reader's levels by index; callers ask in dBm and get the closest level the reader has (the lower
+    ''' index on a tie), or index 0 and the dBm asked for when the table is empty.
     ''' </summary>
-    Public Class TransmitPowerTable
+    Public MustInherit Class LevelTable
         Private mLevels As New SortedDictionary(Of UShort, Short)
 
         Public Sub Add(Index As UShort, Value As Short)
@@ -827,53 +827,57 @@ Namespace RFID.EPCglobal.LLRP
             End Get
         End Property
 
-        ''' <summary>
-        ''' The index of the level closest to TxPower_dBm (the lower index on a tie); 0 when the table is empty.
-        ''' </summary>
-        Public Function GetTxPowerIndex(TxPower_dBm As Double) As UShort
+        Protected MustOverride Function To_dBm(Value As Short) As Double
+
+        Protected Function ClosestIndex(Level_dBm As Double) As UShort
             If mLevels.Count = 0 Then Return 0US
-            Return mLevels.OrderBy(Function(l) Math.Abs(l.Value / 100.0 - TxPower_dBm)).First().Key
+            Return mLevels.OrderBy(Function(l) Math.Abs(To_dBm(l.Value) - Level_dBm)).First().Key
         End Function
 
-        Public Function FindClosestTxPower(TxPower_dBm As Double) As Double
-            If mLevels.Count = 0 Then Return TxPower_dBm
-            Return mLevels(GetTxPowerIndex(TxPower_dBm)) / 100.0
+        Protected Function Closest(Level_dBm As Double) As Double
+            If mLevels.Count = 0 Then Return Level_dBm
+            Return To_dBm(mLevels(ClosestIndex(Level_dBm)))
         End Function
     End Class
 
     ''' <summary>
-    ''' The reader's receive sensitivity levels as LLRP gives them, in dB above the reader's most sensitive level of
-    ''' -80 dBm (0 = -80 dBm, 10 = -70 dBm), by table index; callers ask in dBm and get the closest level the reader has.
+    ''' Transmit power levels in LLRP's own unit, hundredths of a dBm (3000 = 30.00 dBm).
+    ''' </summary>
+    Public Class TransmitPowerTable
+        Inherits LevelTable
+
+        Protected Overrides Function To_dBm(Value As Short) As Double
+            Return Value / 100.0
+        End Function
+
+        Public Function GetTxPowerIndex(TxPower_dBm As Double) As UShort
+            Return ClosestIndex(TxPower_dBm)
+        End Function
+
+        Public Function FindClosestTxPower(TxPower_dBm As Double) As Double
+            Return Closest(TxPower_dBm)
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' Receive sensitivity levels as LLRP gives them, in dB above the reader's most sensitive level of -80 dBm
+    ''' (0 = -80 dBm, 10 = -70 dBm).
     ''' </summary>
     Public Class ReceiveSensitivityTable
+        Inherits LevelTable
+
         Public Const Floor_dBm As Integer = -80
-        Private mLevels As New SortedDictionary(Of UShort, Short)
 
-        Public Sub Add(Index As UShort, Value As Short)
-            mLevels(Index) = Value
-        End Sub
+        Protected Overrides Function To_dBm(Value As Short) As Double
+            Return Value + Floor_dBm
+        End Function
 
-        Public Sub Clear()
-            mLevels.Clear()
-        End Sub
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return mLevels.Count
-            End Get
-        End Property
-
-        ''' <summary>
-        ''' The index of the level closest to RxSensitivity_dBm (the lower index on a tie); 0 when the table is empty.
-        ''' </summary>
         Public Function GetRxSensitivityIndex(RxSensitivity_dBm As Integer) As UShort
-            If mLevels.Count = 0 Then Return 0US
-            Return mLevels.OrderBy(Function(l) Math.Abs(l.Value + Floor_dBm - RxSensitivity_dBm)).First().Key
+            Return ClosestIndex(RxSensitivity_dBm)
         End Function
 
         Public Function FindClosestRxSensitivity(RxSensitivity_dBm As Integer) As Integer
-            If mLevels.Count = 0 Then Return RxSensitivity_dBm
-            Return mLevels(GetRxSensitivityIndex(RxSensitivity_dBm)) + Floor_dBm
+            Return CInt(Closest(RxSensitivity_dBm))
         End Function
     End Class
 
