@@ -97,13 +97,6 @@ Namespace RFID.EPCglobal.TDS
         Public Overrides Function ToString() As String
             Return GetHexStringFull()
         End Function
-
-        ''' <summary>
-        ''' An observation records a tag by its full hex.
-        ''' </summary>
-        Public Shared Narrowing Operator CType(ByVal Tag As EPCEncoding) As String
-            Return If(Tag Is Nothing, Nothing, Tag.GetHexStringFull())
-        End Operator
     End Class
 
     ''' <summary>
