@@ -11,8 +11,6 @@ Namespace MelleLio
 
         Inherits NonEPCTag
 
-        Protected mNumBits As Integer
-
         Protected Sub New()
             MyBase.New
         End Sub
@@ -24,7 +22,6 @@ Namespace MelleLio
             If NumBits <= 0 OrElse EPCData.Length <> NumBits \ 16 Then
                 Throw New ArgumentException(String.Format("{0} needs {1} EPC words, not {2}.", _EncodingScheme, NumBits \ 16, EPCData.Length), "EPCData")
             End If
-            mNumBits = NumBits
             mProtocolControl = Gen2PC
             mEPCWords = CType(EPCData.Clone(), UShort())
         End Sub

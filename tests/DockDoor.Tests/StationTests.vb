@@ -76,7 +76,7 @@ Public Class StationTests
 
     Private Shared Function LastLine(Target As StandIn, Text As String) As String
         SyncLock Target.Lines
-            Return Target.Lines.LastOrDefault(Function(l) l.Contains(Text))
+            Return If(Target.Lines.LastOrDefault(Function(l) l.Contains(Text)), "")
         End SyncLock
     End Function
 
@@ -105,8 +105,7 @@ Public Class StationTests
         Assert.True(Reader.WaitFor("ENABLE_ROSPEC 14220", 15000))
         Clear(Board)
         Mgr.ShutdownWithWait(20000)
-        Assert.EndsWith("off", LastLine(Board, "channel 0 (green)"))
-        Assert.EndsWith("off", LastLine(Board, "channel 2 (red)"))
+        Assert.True(WaitUntil(Function() LastLine(Board, "channel 0 (green)").EndsWith("off") AndAlso LastLine(Board, "channel 2 (red)").EndsWith("off")))
     End Sub
 
     <Fact>
@@ -158,7 +157,7 @@ Public Class StationTests
         Start(Key:="0000")
         Assert.True(Core.WaitFor("authentication refused, key 37017091234002237185286", 15000))
         Assert.True(WaitUntil(Function() Mgr.State = SystemManager.RunState.Fault))
-        Assert.EndsWith("on", LastLine(Board, "channel 2 (red)"))
+        Assert.True(WaitUntil(Function() LastLine(Board, "channel 2 (red)").EndsWith("on")))
         Assert.False(Reader.WaitFor("ENABLE_ROSPEC", 500))
     End Sub
 
