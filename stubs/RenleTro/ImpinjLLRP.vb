@@ -111,7 +111,7 @@ Namespace RFID.Impinj.LLRP
 
         Friend Sub New(Value As String)
             MyBase.New(ParameterFactory.IMPINJ_VENDOR_ID, 55UI)
-            TID = New List(Of UShort)(LLRPComm.HexToWords(Value))
+            TID = New List(Of UShort)(RenleTro.RFID.EPCglobal.TDS.EPCEncodingFactory.HexToWords(Value))
         End Sub
     End Class
 

@@ -633,7 +633,7 @@ Namespace RFID.EPCglobal.LLRP
 
         Friend Sub New(Value As String)
             MyBase.New(ParameterType.EPC96)
-            EPCAsWords = LLRPComm.HexToWords(Value)
+            EPCAsWords = RenleTro.RFID.EPCglobal.TDS.EPCEncodingFactory.HexToWords(Value)
         End Sub
     End Class
 
@@ -643,7 +643,7 @@ Namespace RFID.EPCglobal.LLRP
 
         Friend Sub New(Value As String)
             MyBase.New(ParameterType.EPCData)
-            EPCAsWords = LLRPComm.HexToWords(Value)
+            EPCAsWords = RenleTro.RFID.EPCglobal.TDS.EPCEncodingFactory.HexToWords(Value)
         End Sub
     End Class
 
@@ -1197,10 +1197,6 @@ Namespace RFID.EPCglobal.LLRP
             End If
             Msg.OnDecoded()
             Return Msg
-        End Function
-
-        Friend Shared Function HexToWords(Hex As String) As UShort()
-            Return Enumerable.Range(0, Hex.Length \ 4).Select(Function(i) Convert.ToUInt16(Hex.Substring(i * 4, 4), 16)).ToArray()
         End Function
 
         ''' <summary>

@@ -218,7 +218,7 @@ Namespace RFID.EPCglobal.TDS
         ''' <summary>
         ''' Nothing unless Hex is whole words of hex digits.
         ''' </summary>
-        Private Shared Function HexToWords(ByVal Hex As String) As UShort()
+        Friend Shared Function HexToWords(ByVal Hex As String) As UShort()
             If Hex Is Nothing OrElse Hex.Length Mod 4 <> 0 OrElse
                 Not Text.RegularExpressions.Regex.IsMatch(Hex, "^[0-9A-Fa-f]*$") Then
                 Return Nothing

@@ -52,7 +52,7 @@ Public Class LLRPControlTests
         mCtrl.SetAntennaConfiguration(1, True, 30, -70)
         mCtrl.SetAntennaConfiguration(2, True, 30, -70)
         mCtrl.Start()
-        Assert.True(WaitUntil(Function() mConnected AndAlso mCtrl.IsIdle, 10000), "connected and idle")
+        Assert.True(StationTests.WaitUntil(Function() mConnected AndAlso mCtrl.IsIdle, 10000), "connected and idle")
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -76,7 +76,7 @@ Public Class LLRPControlTests
         Assert.True(mReader.WaitFor("reader: ENABLE_ROSPEC 14220", 3000))
         See(3, TID_A, -60)
         See(1, TID_A, -55)
-        Assert.True(WaitUntil(Function() TagCount() = 1, 3000))
+        Assert.True(StationTests.WaitUntil(Function() TagCount() = 1, 3000))
         Dim Tag As LLRPControl.TagActivity = mTags(0)
         Assert.Equal(1, Tag.Antenna)
         Assert.Equal(CSByte(-55), Tag.RSSI)
@@ -101,21 +101,21 @@ Public Class LLRPControlTests
     <Fact>
     Public Sub ClearFilterDropsARepeatTIDAndNoneReportsIt()
         mCtrl.Read(LLRPControl.CtrlEventId.EnableRead, LLRPControl.InventoryFilterType.None)
-        Assert.True(WaitUntil(Function() LineCount("reader: ENABLE_ROSPEC 14220") = 1, 3000))
+        Assert.True(StationTests.WaitUntil(Function() LineCount("reader: ENABLE_ROSPEC 14220") = 1, 3000))
         See(1, TID_A, -55)
         See(1, TID_A, -55)
-        Assert.True(WaitUntil(Function() TagCount() = 2, 3000))
+        Assert.True(StationTests.WaitUntil(Function() TagCount() = 2, 3000))
         mCtrl.Read(LLRPControl.CtrlEventId.EnableRead, LLRPControl.InventoryFilterType.ClearFilter)
-        Assert.True(WaitUntil(Function() LineCount("reader: ENABLE_ROSPEC 14220") = 2, 3000))
+        Assert.True(StationTests.WaitUntil(Function() LineCount("reader: ENABLE_ROSPEC 14220") = 2, 3000))
         See(1, TID_A, -55)
         See(2, TID_A, -50)
         See(2, TID_B, -50)
-        Assert.True(WaitUntil(Function() TagCount() = 4, 3000))
+        Assert.True(StationTests.WaitUntil(Function() TagCount() = 4, 3000))
         Assert.Equal(2, mTags(3).Antenna)
         ' A cleared list reports a TID seen before once more.
         mCtrl.ClearInventoryFilter()
         See(1, TID_A, -55)
-        Assert.True(WaitUntil(Function() TagCount() = 5, 3000))
+        Assert.True(StationTests.WaitUntil(Function() TagCount() = 5, 3000))
     End Sub
 
     <Fact>
@@ -124,13 +124,13 @@ Public Class LLRPControlTests
         mCtrl.MusterScanInterval = 600
         mCtrl.IdleInterval = 500
         mCtrl.EnableRead(LLRPControl.CtrlEventId.QuickRead)
-        Assert.True(WaitUntil(Function() States().Contains(LLRPControl.CtrlState.RunningQuickScan), 3000))
+        Assert.True(StationTests.WaitUntil(Function() States().Contains(LLRPControl.CtrlState.RunningQuickScan), 3000))
         See(1, TID_A, -55)
         ' Quick scan with a tag, muster scan that ends without tags, idle, then a quick scan without tags goes back to idle.
         Dim Expected As LLRPControl.CtrlState() = {LLRPControl.CtrlState.RunningQuickScan, LLRPControl.CtrlState.Idle,
             LLRPControl.CtrlState.RunningMusterScan, LLRPControl.CtrlState.Idle, LLRPControl.CtrlState.RunningQuickScan,
             LLRPControl.CtrlState.Idle, LLRPControl.CtrlState.RunningQuickScan}
-        Assert.True(WaitUntil(Function() States().SkipWhile(Function(s) s <> LLRPControl.CtrlState.RunningQuickScan).Count() >= Expected.Length, 10000))
+        Assert.True(StationTests.WaitUntil(Function() States().SkipWhile(Function(s) s <> LLRPControl.CtrlState.RunningQuickScan).Count() >= Expected.Length, 10000))
         Assert.Equal(Expected, States().SkipWhile(Function(s) s <> LLRPControl.CtrlState.RunningQuickScan).Take(Expected.Length).ToArray())
         Assert.Equal(1, TagCount())
     End Sub
@@ -138,16 +138,16 @@ Public Class LLRPControlTests
     <Fact>
     Public Sub ALostReaderFaultsAndReconnectsWithReadsResumed()
         mCtrl.EnableRead()
-        Assert.True(WaitUntil(Function() LineCount("reader: ENABLE_ROSPEC 14220") = 1, 3000))
+        Assert.True(StationTests.WaitUntil(Function() LineCount("reader: ENABLE_ROSPEC 14220") = 1, 3000))
         mReader.Stop()
-        Assert.True(WaitUntil(Function() Not mConnected AndAlso States().Contains(LLRPControl.CtrlState.Faulted), 5000))
+        Assert.True(StationTests.WaitUntil(Function() Not mConnected AndAlso States().Contains(LLRPControl.CtrlState.Faulted), 5000))
         mReader.Start(mPort)
-        Assert.True(WaitUntil(Function() mConnected AndAlso States().Last() = LLRPControl.CtrlState.Running, 10000))
+        Assert.True(StationTests.WaitUntil(Function() mConnected AndAlso States().Last() = LLRPControl.CtrlState.Running, 10000))
         ' The reset on connect deleted the ROSpec: as the station does on Running after a reconnect, reads are enabled again.
         mCtrl.EnableRead()
-        Assert.True(WaitUntil(Function() LineCount("reader: ENABLE_ROSPEC 14220") = 2, 3000))
+        Assert.True(StationTests.WaitUntil(Function() LineCount("reader: ENABLE_ROSPEC 14220") = 2, 3000))
         See(2, TID_B, -50)
-        Assert.True(WaitUntil(Function() TagCount() = 1, 3000))
+        Assert.True(StationTests.WaitUntil(Function() TagCount() = 1, 3000))
     End Sub
 
     Private Sub See(Antenna As Integer, TID As String, RSSI As Integer)
@@ -170,14 +170,5 @@ Public Class LLRPControlTests
         SyncLock mReader.Lines
             Return mReader.Lines.Where(Function(l) l.EndsWith(Text)).Count()
         End SyncLock
-    End Function
-
-    Private Shared Function WaitUntil(Condition As Func(Of Boolean), Timeout_ms As Integer) As Boolean
-        Dim Deadline As Date = Now.AddMilliseconds(Timeout_ms)
-        Do Until Condition()
-            If Now > Deadline Then Return False
-            Threading.Thread.Sleep(50)
-        Loop
-        Return True
     End Function
 End Class

@@ -60,7 +60,7 @@ Public Class StationTests
         Assert.True(WaitUntil(Function() Mgr.State = SystemManager.RunState.Running))
     End Sub
 
-    Private Shared Function WaitUntil(Condition As Func(Of Boolean), Optional Timeout_ms As Integer = 10000) As Boolean
+    Friend Shared Function WaitUntil(Condition As Func(Of Boolean), Optional Timeout_ms As Integer = 10000) As Boolean
         Dim Deadline As Date = Now.AddMilliseconds(Timeout_ms)
         While Not Condition() AndAlso Now < Deadline
             Threading.Thread.Sleep(50)
