@@ -241,10 +241,10 @@ Partial Public Class Zenvilix128
         If String.IsNullOrEmpty(HexString) Then
             Return Nothing
         End If
-        ' A bare body of exactly 28 hex digits (7 words) gets the "E200" word prepended. Any
-        ' other length reaches the parser unchanged.
-        If Regex.IsMatch(HexString, "^[0-9a-fA-F]{28}$") Then
-            HexString = "E200" & HexString
+        ' A bare body of exactly 32 hex digits (8 words) gets the SingleItem PC word prepended.
+        ' Any other length reaches the parser unchanged.
+        If Regex.IsMatch(HexString, "^[0-9a-fA-F]{32}$") Then
+            HexString = FilterValueToGen2PC(FilterValues.SingleItem).ToString("X4") & HexString
         End If
         AppLogger.LogMsg(LogLevel.Verbose, "Parsing tag hex: " & HexString)
         Dim EpcEncoding As RenleTro.RFID.EPCglobal.TDS.epcEncoding = Nothing
@@ -253,7 +253,7 @@ Partial Public Class Zenvilix128
         If EpcEncoding IsNot Nothing Then
             AppLogger.LogMsgUncond(LogLevel.Verbose, "TryConvertTagHexToEPCEncoding: " & EpcEncoding.ProtocolControl.ToString)
             AppLogger.LogMsgUncond(LogLevel.Verbose, "TryConvertTagHexToEPCEncoding: " & EpcEncoding.GetEPCData.ToString)
-            CabineTrackTag = New Zenvilix128(EpcEncoding.ProtocolControl, EpcEncoding.GetEPCData)
+            CabineTrackTag = TryCast(EpcEncoding, Zenvilix128)
         End If
         If CabineTrackTag IsNot Nothing Then
             Return CabineTrackTag
@@ -308,11 +308,11 @@ Partial Public Class Zenvilix128
             ' Splitting the full URN on ":" gives "urn", "mellelio", "tag", "zenvilix-128" and
             ' the body, so index 4 is the body.
             Dim URIParts() As String = Uri.Split(":"c)
-            ' For example, the body "2.15.0123456789" gives the parts "2", "15" and
-            ' "0123456789".
+            ' For example, the body "0.002.0000000015" gives the parts "0", "002" and
+            ' "0000000015": Id Type 2 and Unit Id 15.
             Dim BodyParts() As String = URIParts(4).Split("."c)
-            Dim IdType As UShort = CUShort(BodyParts(0))
-            Dim UnitId As UInteger = CUShort(BodyParts(1))
+            Dim IdType As UShort = CUShort(BodyParts(1))
+            Dim UnitId As UInteger = CUInt(BodyParts(2))
             Try
                 Return New Zenvilix128(CInt(IdType), CInt(UnitId))
             Catch ex As Exception

@@ -6,7 +6,7 @@ Public Class TagStructureTests
 
     ' IdType 2 sits in bits 36..30 and UnitId 15 in bits 29..0 of the eight EPC words.
     Private Const Urn As String = "urn:mellelio:tag:zenvilix-128:"
-    Private Const Uri As String = Urn & "2.15.0123456789"
+    Private Const Uri As String = Urn & "0.002.0000000015"
     Private Const Hex As String = "4108" & "000000000000000000000000" & "8000000F"
 
     Public Sub New()
@@ -25,6 +25,7 @@ Public Class TagStructureTests
         Assert.Equal(Zenvilix128.FilterValues.SingleItem, Tag.FilterValue)
         Assert.Equal(Hex, Tag.GetHexStringFull())
         Assert.Equal("2.15", Tag.GetEncodingString())
+        Assert.Equal(123456789, Zenvilix128.ParseTagEncodingURI(Urn & "1.127.0123456789").UnitId)
     End Sub
 
     <Fact>
@@ -33,6 +34,9 @@ Public Class TagStructureTests
         Assert.Equal(2S, Tag.IdType)
         Assert.Equal(15, Tag.UnitId)
         Assert.True(Tag.Equals(Zenvilix128.ParseTagEncodingURI(Uri)))
+        ' A bare body gets the PC; a 96-bit EPC tag with its PC is not a Zenvilix-128 tag.
+        Assert.Equal(Tag, Zenvilix128.TryConvertTagHexToZenvilix128(Hex.Substring(4)))
+        Assert.Null(Zenvilix128.TryConvertTagHexToZenvilix128("3000E2000017221101441890ABCD"))
     End Sub
 
     <Fact>
@@ -106,9 +110,9 @@ Public Class TagStructureTests
     <InlineData("41080000000000000000000000000000000F")>
     <InlineData("41080000000000000000000000008000000F0")>
     <InlineData("39080000000000000000000000008000000F")>
-    <InlineData("4108000000000000000000008000000F")>
+    <InlineData("41080000000000000000000000000000008000000F")>
     Public Sub InvalidOrMisSizedTagsAreRefused(ByVal TagHex As String)
-        ' Unit Id 0, Id Type 0, half a word, a PC of seven words, seven words for a PC of eight.
+        ' Unit Id 0, Id Type 0, half a word, a PC of seven words, nine words for a PC of eight.
         Assert.Null(Zenvilix128.TryConvertTagHexToZenvilix128(TagHex))
     End Sub
 
@@ -122,17 +126,17 @@ Public Class TagStructureTests
     End Sub
 
     <Fact>
-    Public Sub AnAFIOutsideZenvilixRaises()
-        Assert.Throws(Of ArgumentException)(Function() Zenvilix128.TryConvertTagHexToZenvilix128("410B" & Hex.Substring(4)))
+    Public Sub AnAFIOutsideZenvilixGivesNothing()
+        Assert.Null(Zenvilix128.TryConvertTagHexToZenvilix128("410B" & Hex.Substring(4)))
     End Sub
 
     <Fact>
     Public Sub ComparesByPCThenWords()
         Dim Tag As Zenvilix128 = Zenvilix128.ParseTagEncodingURI(Uri)
-        Assert.True(Tag.CompareTo(Zenvilix128.ParseTagEncodingURI(Urn & "2.16.0123456789")) < 0)
-        Assert.True(Tag.CompareTo(Zenvilix128.ParseTagEncodingURI(Urn & "1.99.0123456789")) > 0)
+        Assert.True(Tag.CompareTo(Zenvilix128.ParseTagEncodingURI(Urn & "0.002.0000000016")) < 0)
+        Assert.True(Tag.CompareTo(Zenvilix128.ParseTagEncodingURI(Urn & "0.001.0000000099")) > 0)
         Assert.True(Tag.CompareTo(CObj("not a tag")) > 0)
-        Assert.False(Tag.Equals(Zenvilix128.ParseTagEncodingURI(Urn & "3.15.0123456789")))
+        Assert.False(Tag.Equals(Zenvilix128.ParseTagEncodingURI(Urn & "0.003.0000000015")))
         Assert.Equal(0, Tag.CompareTo(Zenvilix128.TryConvertTagHexToZenvilix128(Hex)))
     End Sub
 
