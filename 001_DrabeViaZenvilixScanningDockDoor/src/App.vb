@@ -162,7 +162,7 @@ Public Class AppConfig
             MessageTimeOut_Seconds = DefaultTagonBundle
 
             CurrentDate = New DateTime(2021, 12, 14)
-            Impinj_Reader_Address = DefaultPrinterIP
+            Impinj_Reader_Address = DefaultImpinjReaderAddress
 
             RFID_ReaderMode = DefaultReaderMode
             RFID_SearchMode = DefaultSearchMode
@@ -179,8 +179,8 @@ Public Class AppConfig
             TagRemoveFromList = DefaultTagRemoveFromList
             DuplicateTagRead = 300
             OverrideProduct = DefaultOverrideOn
-            RFID_ScanTime_Sec = DefaultRescanResetTmr
-            RescanResetTmr = DefaultScanTime_Sec
+            RFID_ScanTime_Sec = DefaultScanTime_Sec
+            RescanResetTmr = DefaultRescanResetTmr
             WriteTimeOut_sec = DefaultWriteTimeOut
 
             StationCIDR = DefaultSubnetMaskCIDR

@@ -105,7 +105,7 @@ Public Class G400_IO
         SendPacket(RenleTro.MicroIO.Packet.PacketType.Output, 1, OncOC.XmlSerialize())
     End Sub
     Public Sub Flash_Off(LED As Integer, OnTime As Integer, OffTime As Integer, Optional Count As Integer = -1)
-        Dim OffOC As New RenleTro.MicroIO.OutputChange(LED, RenleTro.MicroIO.OutputChange.LEDStates.Flash_Off, 300, 300, 3)
+        Dim OffOC As New RenleTro.MicroIO.OutputChange(LED, RenleTro.MicroIO.OutputChange.LEDStates.Flash_Off, OnTime, OffTime, Count)
         SendPacket(RenleTro.MicroIO.Packet.PacketType.Output, 1, OffOC.XmlSerialize())
 
     End Sub

@@ -259,13 +259,13 @@ Public Class LLRPControl
 
     Public Sub SetAntennaConfiguration(Config As AntennaConfig)
         If mAntennaConfig.Contains(Config.AntennaId) Then
-            Dim existing As AntennaConfig = DirectCast(mAntennaConfig(Config.AntennaId), AntennaConfig)
+            Dim existing As AntennaControl = DirectCast(mAntennaConfig(Config.AntennaId), AntennaControl)
             existing.TxPower_dBm = Config.TxPower_dBm
-            existing.RxSens_dBm = Config.RxSens_dBm
+            existing.RxSensitivity_dBm = Config.RxSens_dBm
             existing.Enabled = Config.Enabled
             Return
         End If
-        mAntennaConfig.Add(Config.AntennaId, Config)
+        SetAntennaConfiguration(Config.AntennaId, Config.Enabled, Config.TxPower_dBm, Config.RxSens_dBm)
     End Sub
 
     Public Sub SetAntennaConfiguration(AntennaId As Integer, Enabled As Boolean, TxPower_dBm As Double, RxSensitivity_dBm As Integer)
@@ -335,7 +335,7 @@ Public Class LLRPControl
 
     Public Function GetAntennaList() As Hashtable
         Dim result As Hashtable
-        If mAntennaConfig IsNot Nothing OrElse mAntennaConfig.Count > 0 Then
+        If mAntennaConfig IsNot Nothing AndAlso mAntennaConfig.Count > 0 Then
             result = mAntennaConfig
         Else
             result = Nothing
@@ -662,9 +662,13 @@ Public Class LLRPControl
             ' mWasConnected pairs it with exactly one False in DisconnectReader.
             RaiseEvent ConnectionStatusChanged(True)
             ' After a reconnect the state shows Running if reads were enabled and Idle
-            ' otherwise. InitDevice has deleted all ROSpecs, so no ROSpec is added or enabled
-            ' in this method.
+            ' otherwise. InitDevice has deleted all ROSpecs, so the ROSpec is added and enabled
+            ' again when reads were enabled.
             If mReadEnabled Then
+                If Not HandleEnableRead() Then
+                    ChangeState(CtrlState.Faulted)
+                    Return
+                End If
                 If mCurState = CtrlState.RunningMusterScan Then
                     ChangeState(CtrlState.RunningMusterScan)
                     Return
@@ -795,7 +799,7 @@ Public Class LLRPControl
         Dim success As Boolean = False
         If response IsNot Nothing Then
             Dim extensionsResponse As Impinj.IMPINJ_ENABLE_EXTENSIONS_RESPONSE = Nothing
-            extensionsResponse = DirectCast(response, Impinj.IMPINJ_ENABLE_EXTENSIONS_RESPONSE)
+            extensionsResponse = TryCast(response, Impinj.IMPINJ_ENABLE_EXTENSIONS_RESPONSE)
             If extensionsResponse IsNot Nothing Then
                 If extensionsResponse.LLRPStatus.StatusCode = StatusCode.M_Success Then
                     success = True
@@ -929,7 +933,7 @@ Public Class LLRPControl
         Dim success As Boolean = False
         If response IsNot Nothing Then
             Dim configResponse As SET_READER_CONFIG_RESPONSE = Nothing
-            configResponse = DirectCast(response, SET_READER_CONFIG_RESPONSE)
+            configResponse = TryCast(response, SET_READER_CONFIG_RESPONSE)
             If configResponse IsNot Nothing Then
                 If configResponse.LLRPStatus.StatusCode = StatusCode.M_Success Then
                     success = True

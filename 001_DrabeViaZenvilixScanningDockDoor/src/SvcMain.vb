@@ -42,14 +42,15 @@ Public Class SvcMain
          mSysMgr = New SystemManager()
          mSysMgr.Start()
       Catch ex As Exception
-         AppLogger.LogMsgUncond(LogLevel.Error, "Static ctor exception: {0}", ex.Message)
+         AppLogger.LogMsgUncond(LogLevel.Error, "OnStart exception: {0}", ex.Message)
+         Throw
       End Try
 
    End Sub
 
    Protected Overrides Sub OnStop()
       ' Blocks until the system manager has finished shutting down.
-      mSysMgr.ShutdownWithWait(-1)
+      If mSysMgr IsNot Nothing Then mSysMgr.ShutdownWithWait(-1)
    End Sub
 
    Friend Shared Function InitializeLogging() As Object

@@ -675,10 +675,9 @@ Public Class SystemManager
                                 Me.HandleReaderStatusChange(Ev.Data)
                             Case SysEventCode.CoreStatusChanged
                                 Me.HandleCoreStatusChange(Ev.Data)
-                            ' In Startup and Idle the same event data is also passed to
-                            ' HandleCoreIPAddressChanged.
                             Case SysEventCode.ReaderSettingsChanged
                                 Me.HandleReaderSettingsChanged(Ev.Data)
+                            Case SysEventCode.CoreIPAddressChanged
                                 Me.HandleCoreIPAddressChanged(Ev.Data)
                             Case SysEventCode.AuthenticationChanged
                                 Me.HandleCoreAuthChange(Ev.Data)
@@ -696,6 +695,7 @@ Public Class SystemManager
                                 Me.HandleCoreStatusChange(Ev.Data)
                             Case SysEventCode.ReaderSettingsChanged
                                 Me.HandleReaderSettingsChanged(Ev.Data)
+                            Case SysEventCode.CoreIPAddressChanged
                                 Me.HandleCoreIPAddressChanged(Ev.Data)
                             Case SysEventCode.AuthenticationChanged
                                 Me.HandleCoreAuthChange(Ev.Data)
@@ -804,6 +804,10 @@ Public Class SystemManager
         AppLogger.LogMsgUncond(LogLevel.LEV_TRACE,
                               "Initialize SystemManager Object")
 
+        ' SendEvent and ThreadMain both need this queue, so nothing may be queued before
+        ' InitManager has run.
+        mSysEventQueue = New BlockingQueue(Of SysEvent)(WakeUpInterval_ms)
+
         Try
             If App.Configuration.UserG400 Then
                 AppLogger.LogMsgUncond(LogLevel.LEV_TRACE,
@@ -818,9 +822,6 @@ Public Class SystemManager
             If Not mG400_IOCtrl Is Nothing Then
                 mG400_IOCtrl.Start()
             End If
-            ' SendEvent and ThreadMain both need this queue, so nothing may be queued before
-            ' InitManager has run.
-            mSysEventQueue = New BlockingQueue(Of SysEvent)(WakeUpInterval_ms)
 
             Thread.Sleep(250)
         Catch ex As Exception
@@ -994,6 +995,10 @@ Public Class SystemManager
         'Construct a RFIDReader Control Thread to Connect to the Impinj RFID Reader
         AppLogger.LogMsgUncond(LogLevel.LEV_TRACE, "  Create RFIDReaderControl for: " & App.Configuration.Impinj_Reader_Address)
         mReaderCtrl = New LLRPControl(App.Configuration.Impinj_Reader_Address)
+        ' The station's scan intervals, set on the reader once the core is connected, start as the reader's own.
+        mQuickScanInterval = mReaderCtrl.QuickScanInterval
+        mMusterScanInterval = mReaderCtrl.MusterScanInterval
+        mIdleInterval = mReaderCtrl.IdleInterval
 
 
         Dim RFID_Mode As New LLRPControl.RFIDMode
@@ -1246,6 +1251,8 @@ Public Class SystemManager
         End If
         mCurState = SystemManager.RunState.Fault
         ReaderIsConnected = False
+        ' The controllers that did not answer are shut down first.
+        Me.ShutdownManager()
         ' InitManager builds a new G400 controller, event queue, reader controller and 45 s timer,
         ' and sets mCurState back to Startup. The Fault set above lasts only until then, and
         ' startup is retried every 45 s until the reader connects.
@@ -1258,7 +1265,7 @@ Public Class SystemManager
 
         AppLogger.LogMsgUncond(LogLevel.LEV_TRACE, "SystemManager.HandleReaderSettingsChanged Event")
         ' The configuration is written before reading is disabled for up to 1500 ms and the
-        ' antennas are reprogrammed below.
+        ' antennas are reprogrammed below, then reading is enabled again.
         App.Configuration.Write()
 
         'Disable tag processing.
@@ -1266,6 +1273,8 @@ Public Class SystemManager
 
         'Reset antenna info on the reader.
         ClearAntennaConfigurationInformation()
+
+        mReaderCtrl.EnableRead(LLRPControl.CtrlEventId.EnableRead)
     End Sub
 
     Private Sub ReaderTagsObserved(RFIDReader As Object, Tags As ArrayList)
@@ -1485,10 +1494,11 @@ Public Class SystemManager
 
                     mCoreCtrl.GetStationByAuth(mCoreCurrStation)
                     mCoreAntennaList = mCoreCtrl.GetAntennaListByStation(mCoreCurrStation.Name)
+                    Stn_Ants = ""
                     For Each antenna As AntennaMaster In mCoreAntennaList
                         Stn_Ants += antenna.AntennaID.ToString + ", "
                     Next
-                    Stn_Ants.TrimEnd(","c, " "c)
+                    Stn_Ants = Stn_Ants.TrimEnd(","c, " "c)
 
                     ' The configured rescan time is overwritten by the station's duplicate time
                     ' from the core and written to disk just below.

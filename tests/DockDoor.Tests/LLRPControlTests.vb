@@ -91,8 +91,8 @@ Public Class LLRPControlTests
 
     <Fact>
     Public Sub ChangeAntennaConfigAddsAROSpecWithTheEnabledAntennas()
-        mCtrl.SetAntennaConfiguration(3, True, 25, -60)
-        mCtrl.SetAntennaConfiguration(1, False, 30, -70)
+        mCtrl.SetAntennaConfiguration(New LLRPControl.AntennaConfig(3, 25, -60, True))
+        mCtrl.SetAntennaConfiguration(New LLRPControl.AntennaConfig(1, 30, -70, False))
         mCtrl.ChangeAntennaConfig()
         Assert.True(mReader.WaitFor("reader: ADD_ROSPEC 14220 antennas 2,3 tid on", 3000))
         Assert.False(mReader.WaitFor("reader: ENABLE_ROSPEC", 500))
@@ -143,8 +143,6 @@ Public Class LLRPControlTests
         Assert.True(StationTests.WaitUntil(Function() Not mConnected AndAlso States().Contains(LLRPControl.CtrlState.Faulted), 5000))
         mReader.Start(mPort)
         Assert.True(StationTests.WaitUntil(Function() mConnected AndAlso States().Last() = LLRPControl.CtrlState.Running, 10000))
-        ' The reset on connect deleted the ROSpec: as the station does on Running after a reconnect, reads are enabled again.
-        mCtrl.EnableRead()
         Assert.True(StationTests.WaitUntil(Function() LineCount("reader: ENABLE_ROSPEC 14220") = 2, 3000))
         See(2, TID_B, -50)
         Assert.True(StationTests.WaitUntil(Function() TagCount() = 1, 3000))

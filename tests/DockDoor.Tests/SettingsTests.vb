@@ -16,6 +16,9 @@ Public Class SettingsTests
             Assert.Matches("ApplicationConfig\.json\.old\.\d{14}$", Moved)
             Assert.Equal(14221, CInt(Domain.GetData("Port")))
             Assert.Contains("<add key=""HostServerPort"" value=""14221"" />", CStr(Domain.GetData("Written")))
+            Assert.Contains("<add key=""Impinj_Reader_Address"" value=""172.16.0.2"" />", CStr(Domain.GetData("Written")))
+            Assert.Contains("<add key=""RFID_ScanTime_Sec"" value=""30"" />", CStr(Domain.GetData("Written")))
+            Assert.Contains("<add key=""RescanResetTmr"" value=""300"" />", CStr(Domain.GetData("Written")))
             IO.File.Delete(Moved)
         Finally
             AppDomain.Unload(Domain)

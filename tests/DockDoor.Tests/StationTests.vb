@@ -31,13 +31,13 @@ Public Class StationTests
     Private ReadOnly SettingsFile As String = IO.Path.Combine(GlobalFunctions.LocalAppDataPath, "ApplicationConfig.json")
     Private ReadOnly SavedSettings As String = If(IO.File.Exists(SettingsFile), IO.File.ReadAllText(SettingsFile), Nothing)
 
-    Private Sub Start(Optional StationName As String = "Dock_Door_1", Optional Key As String = "37017091234002237185286")
+    Private Sub Start(Optional StationName As String = "Dock_Door_1", Optional Key As String = "37017091234002237185286", Optional ReaderOn As Boolean = True)
         Dim Station As New StationData With {.ActivationKey = Key, .StationName = StationName, .DuplicateTime = 1,
             .ReaderSerial = "370170912340", .ReaderMAC = "00-16-25-12-34-56", .ReaderPort = 15284, .G400Port = 15220, .CorePort = 15221}
         Station.Antennas.Add({"1", "1", "Dock_1_In", "1", "30", "-70"})
         Station.Antennas.Add({"2", "2", "Dock_1_Out", "1", "30", "-70"})
         Reader = New ReaderStandIn(Station)
-        Reader.Start(Station.ReaderPort)
+        If ReaderOn Then Reader.Start(Station.ReaderPort)
         Board = New G400StandIn()
         Board.Start(Station.G400Port)
         Core = New CoreStandIn(Station)
@@ -77,6 +77,12 @@ Public Class StationTests
     Private Shared Function LastLine(Target As StandIn, Text As String) As String
         SyncLock Target.Lines
             Return If(Target.Lines.LastOrDefault(Function(l) l.Contains(Text)), "")
+        End SyncLock
+    End Function
+
+    Private Shared Function Count(Target As StandIn, Text As String) As Integer
+        SyncLock Target.Lines
+            Return Target.Lines.Where(Function(l) l.EndsWith(Text)).Count()
         End SyncLock
     End Function
 
@@ -165,11 +171,31 @@ Public Class StationTests
     Public Sub ReaderSettingsChangedReprogramsTheStationAntennas()
         StartRunning()
         App.Configuration.AntPortal = ""
+        Clear(Reader)
         Mgr.Send(SystemManager.SysEventCode.ReaderSettingsChanged, Nothing)
         Assert.True(Reader.WaitFor("DISABLE_ROSPEC 14220", 5000))
         Assert.True(WaitUntil(Function() App.Configuration.AntPortal = "Dock_1_In/Dock_1_Out"))
         Assert.Equal("1/2", App.Configuration.AntUserId)
         Assert.Equal("true/true", App.Configuration.AntEnabled)
+        ' Reads are enabled again with the reprogrammed antennas, and stay enabled.
+        Assert.True(WaitUntil(Function() LastLine(Reader, "ROSPEC 14220").EndsWith("ENABLE_ROSPEC 14220"), 3000))
+        Threading.Thread.Sleep(1000)
+        Assert.Equal(1, Count(Reader, "DISABLE_ROSPEC 14220"))
+        DirectCast(Reader, ReaderStandIn).SeeTag(ZenvilixTag)
+        Assert.True(Core.WaitFor("IdType 2 UnitId 15", 5000))
+    End Sub
+
+    <Fact>
+    Public Sub AReaderThatDoesNotAnswerInTimeIsRetriedWithOneController()
+        Start(ReaderOn:=False)
+        Assert.True(Board.WaitFor("channel 1 (amber) on", 10000))
+        Clear(Board)
+        Mgr.Send(SystemManager.SysEventCode.ReaderStartupTimerExpired, Nothing)
+        Assert.True(Board.WaitFor("channel 1 (amber) on", 10000))
+        Reader.Start(15284)
+        Assert.True(Reader.WaitFor("ENABLE_ROSPEC 14220", 15000))
+        Threading.Thread.Sleep(2000)
+        Assert.Equal(1, Count(Reader, "IMPINJ_ENABLE_EXTENSIONS"))
     End Sub
 
 End Class
