@@ -101,12 +101,12 @@ Public Class LLRPControlTests
     <Fact>
     Public Sub ClearFilterDropsARepeatTIDAndNoneReportsIt()
         mCtrl.Read(LLRPControl.CtrlEventId.EnableRead, LLRPControl.InventoryFilterType.None)
-        Assert.True(StationTests.WaitUntil(Function() LineCount("reader: ENABLE_ROSPEC 14220") = 1, 3000))
+        Assert.True(StationTests.WaitUntil(Function() StationTests.Count(mReader, "reader: ENABLE_ROSPEC 14220") = 1, 3000))
         See(1, TID_A, -55)
         See(1, TID_A, -55)
         Assert.True(StationTests.WaitUntil(Function() TagCount() = 2, 3000))
         mCtrl.Read(LLRPControl.CtrlEventId.EnableRead, LLRPControl.InventoryFilterType.ClearFilter)
-        Assert.True(StationTests.WaitUntil(Function() LineCount("reader: ENABLE_ROSPEC 14220") = 2, 3000))
+        Assert.True(StationTests.WaitUntil(Function() StationTests.Count(mReader, "reader: ENABLE_ROSPEC 14220") = 2, 3000))
         See(1, TID_A, -55)
         See(2, TID_A, -50)
         See(2, TID_B, -50)
@@ -138,12 +138,12 @@ Public Class LLRPControlTests
     <Fact>
     Public Sub ALostReaderFaultsAndReconnectsWithReadsResumed()
         mCtrl.EnableRead()
-        Assert.True(StationTests.WaitUntil(Function() LineCount("reader: ENABLE_ROSPEC 14220") = 1, 3000))
+        Assert.True(StationTests.WaitUntil(Function() StationTests.Count(mReader, "reader: ENABLE_ROSPEC 14220") = 1, 3000))
         mReader.Stop()
         Assert.True(StationTests.WaitUntil(Function() Not mConnected AndAlso States().Contains(LLRPControl.CtrlState.Faulted), 5000))
         mReader.Start(mPort)
         Assert.True(StationTests.WaitUntil(Function() mConnected AndAlso States().Last() = LLRPControl.CtrlState.Running, 10000))
-        Assert.True(StationTests.WaitUntil(Function() LineCount("reader: ENABLE_ROSPEC 14220") = 2, 3000))
+        Assert.True(StationTests.WaitUntil(Function() StationTests.Count(mReader, "reader: ENABLE_ROSPEC 14220") = 2, 3000))
         See(2, TID_B, -50)
         Assert.True(StationTests.WaitUntil(Function() TagCount() = 1, 3000))
     End Sub
@@ -161,12 +161,6 @@ Public Class LLRPControlTests
     Private Function States() As List(Of LLRPControl.CtrlState)
         SyncLock mStates
             Return mStates.ToList()
-        End SyncLock
-    End Function
-
-    Private Function LineCount(Text As String) As Integer
-        SyncLock mReader.Lines
-            Return mReader.Lines.Where(Function(l) l.EndsWith(Text)).Count()
         End SyncLock
     End Function
 End Class

@@ -80,7 +80,7 @@ Public Class StationTests
         End SyncLock
     End Function
 
-    Private Shared Function Count(Target As StandIn, Text As String) As Integer
+    Friend Shared Function Count(Target As StandIn, Text As String) As Integer
         SyncLock Target.Lines
             Return Target.Lines.Where(Function(l) l.EndsWith(Text)).Count()
         End SyncLock
