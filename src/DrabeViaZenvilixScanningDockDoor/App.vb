@@ -30,7 +30,7 @@ Public Class AppConfig
     Private Const DefaultGTINValue As Long = 0
     Private Const DefaultImpinjReaderAddress As String = "172.16.0.2"
     Private Const DefaultExpectedProduct As String = ""
-    Private Const DefaultTagonBundle As Integer = 10
+    Private Const DefaultMessageTimeOut As Integer = 10
     Private Const DefaultSearchMode As String = "Single_Target"
     Private Const DefaultReaderMode As String = "AutoSet"
     Private Const DefaultSession As String = "Session0"
@@ -159,7 +159,7 @@ Public Class AppConfig
 
             PrinterIPAddress = DefaultPrinterIP
 
-            MessageTimeOut_Seconds = DefaultTagonBundle
+            MessageTimeOut_Seconds = DefaultMessageTimeOut
 
             CurrentDate = New DateTime(2021, 12, 14)
             Impinj_Reader_Address = DefaultImpinjReaderAddress
@@ -279,12 +279,12 @@ Public Class App
             ' The damaged file is renamed, not deleted, so it can still be inspected. The suffix
             ' is the local time to the second, 14 digits (9:30:05 in the morning ends in 093005),
             ' so only one backup name exists per second.
-            Dim DeleteFilePath = IO.Path.Combine(IO.Path.GetDirectoryName(CurrentConfigFile), String.Format("{0}.old.{1}", "ApplicationConfig.json", Now.ToString("yyyyMMddHHmmss")))
+            Dim BackupFilePath = IO.Path.Combine(IO.Path.GetDirectoryName(CurrentConfigFile), String.Format("{0}.old.{1}", "ApplicationConfig.json", Now.ToString("yyyyMMddHHmmss")))
 
 
             ' If this move throws, the exception leaves the shared constructor, and every later
             ' use of App fails with a TypeInitializationException.
-            IO.File.Move(CurrentConfigFile, DeleteFilePath)
+            IO.File.Move(CurrentConfigFile, BackupFilePath)
 
             ' A new instance is built instead of reusing the one that failed, so no values from
             ' the rejected file carry over. With the old file moved away, this Initialize starts

@@ -24,62 +24,62 @@ Public Class G400_IO
     ''' new states.
     ''' </summary>
     Public Sub LED_Off()
-        Dim OnOrFlash As New RenleTro.MicroIO.OutputChange(1, False)
-        SendPacket(RenleTro.MicroIO.Packet.PacketType.Output, 1, OnOrFlash.XmlSerialize())
+        Dim AmberOC As New RenleTro.MicroIO.OutputChange(1, False)
+        SendPacket(RenleTro.MicroIO.Packet.PacketType.Output, 1, AmberOC.XmlSerialize())
 
-        Dim GreenOC As New RenleTro.MicroIO.OutputChange(2, False)
-        SendPacket(RenleTro.MicroIO.Packet.PacketType.Output, 1, GreenOC.XmlSerialize())
-
-        Dim RedOC As New RenleTro.MicroIO.OutputChange(0, False)
+        Dim RedOC As New RenleTro.MicroIO.OutputChange(2, False)
         SendPacket(RenleTro.MicroIO.Packet.PacketType.Output, 1, RedOC.XmlSerialize())
+
+        Dim GreenOC As New RenleTro.MicroIO.OutputChange(0, False)
+        SendPacket(RenleTro.MicroIO.Packet.PacketType.Output, 1, GreenOC.XmlSerialize())
 
 
     End Sub
     Public Sub LED_Startup()
         ' Flash arguments are on time in ms, off time in ms and count. Here that is 500 ms on and
         ' 500 ms off, a one-second cycle, with a count of 5.
-        Dim OnOrFlash As New RenleTro.MicroIO.OutputChange(2, RenleTro.MicroIO.OutputChange.LEDStates.Flash, 500, 500, 5)
-        SendPacket(RenleTro.MicroIO.Packet.PacketType.Output, 1, OnOrFlash.XmlSerialize())
-
-        Dim GreenOC As New RenleTro.MicroIO.OutputChange(1, False)
-        SendPacket(RenleTro.MicroIO.Packet.PacketType.Output, 1, GreenOC.XmlSerialize())
-
-        Dim RedOC As New RenleTro.MicroIO.OutputChange(0, False)
+        Dim RedOC As New RenleTro.MicroIO.OutputChange(2, RenleTro.MicroIO.OutputChange.LEDStates.Flash, 500, 500, 5)
         SendPacket(RenleTro.MicroIO.Packet.PacketType.Output, 1, RedOC.XmlSerialize())
+
+        Dim AmberOC As New RenleTro.MicroIO.OutputChange(1, False)
+        SendPacket(RenleTro.MicroIO.Packet.PacketType.Output, 1, AmberOC.XmlSerialize())
+
+        Dim GreenOC As New RenleTro.MicroIO.OutputChange(0, False)
+        SendPacket(RenleTro.MicroIO.Packet.PacketType.Output, 1, GreenOC.XmlSerialize())
 
 
     End Sub
     Public Sub LED_Idle()
-        Dim OnOrFlash As New RenleTro.MicroIO.OutputChange(2, False)
-        SendPacket(RenleTro.MicroIO.Packet.PacketType.Output, 1, OnOrFlash.XmlSerialize())
-
-        Dim GreenOC As New RenleTro.MicroIO.OutputChange(1, RenleTro.MicroIO.OutputChange.LEDStates.Flash, 500, 500, 5)
-        SendPacket(RenleTro.MicroIO.Packet.PacketType.Output, 1, GreenOC.XmlSerialize())
-
-        Dim RedOC As New RenleTro.MicroIO.OutputChange(0, False)
+        Dim RedOC As New RenleTro.MicroIO.OutputChange(2, False)
         SendPacket(RenleTro.MicroIO.Packet.PacketType.Output, 1, RedOC.XmlSerialize())
+
+        Dim AmberOC As New RenleTro.MicroIO.OutputChange(1, RenleTro.MicroIO.OutputChange.LEDStates.Flash, 500, 500, 5)
+        SendPacket(RenleTro.MicroIO.Packet.PacketType.Output, 1, AmberOC.XmlSerialize())
+
+        Dim GreenOC As New RenleTro.MicroIO.OutputChange(0, False)
+        SendPacket(RenleTro.MicroIO.Packet.PacketType.Output, 1, GreenOC.XmlSerialize())
     End Sub
     Public Sub LED_Running()
-        Dim OnOrFlash As New RenleTro.MicroIO.OutputChange(2, False)
-        SendPacket(RenleTro.MicroIO.Packet.PacketType.Output, 1, OnOrFlash.XmlSerialize())
-
-        Dim GreenOC As New RenleTro.MicroIO.OutputChange(1, False)
-        SendPacket(RenleTro.MicroIO.Packet.PacketType.Output, 1, GreenOC.XmlSerialize())
-
-        Dim RedOC As New RenleTro.MicroIO.OutputChange(0, True)
+        Dim RedOC As New RenleTro.MicroIO.OutputChange(2, False)
         SendPacket(RenleTro.MicroIO.Packet.PacketType.Output, 1, RedOC.XmlSerialize())
+
+        Dim AmberOC As New RenleTro.MicroIO.OutputChange(1, False)
+        SendPacket(RenleTro.MicroIO.Packet.PacketType.Output, 1, AmberOC.XmlSerialize())
+
+        Dim GreenOC As New RenleTro.MicroIO.OutputChange(0, True)
+        SendPacket(RenleTro.MicroIO.Packet.PacketType.Output, 1, GreenOC.XmlSerialize())
 
 
     End Sub
     Public Sub LED_Faulted()
-        Dim OnOrFlash As New RenleTro.MicroIO.OutputChange(2, True)
-        SendPacket(RenleTro.MicroIO.Packet.PacketType.Output, 1, OnOrFlash.XmlSerialize())
-
-        Dim GreenOC As New RenleTro.MicroIO.OutputChange(1, False)
-        SendPacket(RenleTro.MicroIO.Packet.PacketType.Output, 1, GreenOC.XmlSerialize())
-
-        Dim RedOC As New RenleTro.MicroIO.OutputChange(0, False)
+        Dim RedOC As New RenleTro.MicroIO.OutputChange(2, True)
         SendPacket(RenleTro.MicroIO.Packet.PacketType.Output, 1, RedOC.XmlSerialize())
+
+        Dim AmberOC As New RenleTro.MicroIO.OutputChange(1, False)
+        SendPacket(RenleTro.MicroIO.Packet.PacketType.Output, 1, AmberOC.XmlSerialize())
+
+        Dim GreenOC As New RenleTro.MicroIO.OutputChange(0, False)
+        SendPacket(RenleTro.MicroIO.Packet.PacketType.Output, 1, GreenOC.XmlSerialize())
 
 
     End Sub
@@ -87,8 +87,8 @@ Public Class G400_IO
     ''' Count defaults to -1 and is handed to OutputChange unchanged.
     ''' </summary>
     Public Sub Blink(Idx As Integer, OnTime As Integer, OffTime As Integer, Optional Count As Integer = -1)
-        Dim GreenOC As New RenleTro.MicroIO.OutputChange(Idx, RenleTro.MicroIO.OutputChange.LEDStates.Flash, OnTime, OffTime, Count)
-        SendPacket(RenleTro.MicroIO.Packet.PacketType.Output, 1, GreenOC.XmlSerialize())
+        Dim BlinkOC As New RenleTro.MicroIO.OutputChange(Idx, RenleTro.MicroIO.OutputChange.LEDStates.Flash, OnTime, OffTime, Count)
+        SendPacket(RenleTro.MicroIO.Packet.PacketType.Output, 1, BlinkOC.XmlSerialize())
 
     End Sub
     ''' <summary>
@@ -96,13 +96,13 @@ Public Class G400_IO
     ''' </summary>
     Public Sub LED_OnOff(LED As Integer, State As String)
 
-        Dim OncOC As New RenleTro.MicroIO.OutputChange(LED, 0)
+        Dim OnOffOC As New RenleTro.MicroIO.OutputChange(LED, 0)
         If State.ToUpper = "ON" Then
-            OncOC = New RenleTro.MicroIO.OutputChange(LED, 1)
+            OnOffOC = New RenleTro.MicroIO.OutputChange(LED, 1)
         Else
-            OncOC = New RenleTro.MicroIO.OutputChange(LED, 0)
+            OnOffOC = New RenleTro.MicroIO.OutputChange(LED, 0)
         End If
-        SendPacket(RenleTro.MicroIO.Packet.PacketType.Output, 1, OncOC.XmlSerialize())
+        SendPacket(RenleTro.MicroIO.Packet.PacketType.Output, 1, OnOffOC.XmlSerialize())
     End Sub
     Public Sub Flash_Off(LED As Integer, OnTime As Integer, OffTime As Integer, Optional Count As Integer = -1)
         Dim OffOC As New RenleTro.MicroIO.OutputChange(LED, RenleTro.MicroIO.OutputChange.LEDStates.Flash_Off, OnTime, OffTime, Count)

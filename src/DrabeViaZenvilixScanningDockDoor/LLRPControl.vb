@@ -13,7 +13,7 @@ Public Class LLRPControl
     Inherits RenleTro.Threading.ThreadManager
 
     Protected Const ROSPEC_ID As UInteger = 14220UI
-    Protected Const DEFAULT_QucikScanInterval As Integer = 4000
+    Protected Const DEFAULT_QuickScanInterval As Integer = 4000
     Protected Const DEFAULT_MusterScanInterval As Integer = 15000
     Protected Const DEFAULT_IdleInterval As Integer = 6000
     Protected Const MIN_WAKEUP_INTERVAL_MS As Integer = 250
@@ -90,7 +90,7 @@ Public Class LLRPControl
         mAntennaConfig = New Hashtable()
         mReadDisabledEvent = New System.Threading.AutoResetEvent(False)
         mWakeupInterval = DEFAULT_WAKEUP_INTERVAL_MS
-        mQuickScan_Interval_MS = DEFAULT_QucikScanInterval
+        mQuickScan_Interval_MS = DEFAULT_QuickScanInterval
         mMusterScan_Interval_MS = DEFAULT_MusterScanInterval
         mIdle_Interval_MS = DEFAULT_IdleInterval
         mCurState = CtrlState.Constructed

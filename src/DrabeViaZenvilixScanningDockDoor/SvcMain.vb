@@ -80,8 +80,8 @@ Public Class SvcMain
    Protected Overloads Overrides Sub Dispose(disposing As Boolean)
       Try
          If disposing Then
-            If Not composants Is Nothing Then
-               composants.Dispose()
+            If Not components Is Nothing Then
+               components.Dispose()
             End If
          End If
       Finally
@@ -97,14 +97,14 @@ Public Class SvcMain
    End Sub
 
    ' Required by the Component Designer
-   Private composants As System.ComponentModel.IContainer
+   Private components As System.ComponentModel.IContainer
 
    ' NOTE: The following procedure is required by the Component Designer
    ' It can be modified using the Component Designer.
    ' Do not modify it using the code editor.
    <System.Diagnostics.DebuggerStepThrough()> _
    Private Sub InitializeComponent()
-      composants = New System.ComponentModel.Container()
+      components = New System.ComponentModel.Container()
       Me.ServiceName = "ZenvilixDockDoorsService"
    End Sub
 

@@ -608,10 +608,10 @@ Public Class SystemManager
         ' Built after InitManager because the queue it waits on is created there.
         Dim WhatHappened As WaitHandle() = {Me.ShutdownEvent, Me.mSysEventQueue.WaitDequeue}
 
-        Dim ThreadRunning As Boolean = False
+        Dim Quit As Boolean = False
         Dim WaitResult As Integer = -1
-        ' The loop ends only when ShutdownEvent is set and ThreadRunning becomes True.
-        While Not ThreadRunning
+        ' The loop ends only when ShutdownEvent is set and Quit becomes True.
+        While Not Quit
 
             Try
 
@@ -623,7 +623,7 @@ Public Class SystemManager
                 End While
 
                 If Me.ShutdownEvent.WaitOne(0, False) Then
-                    ThreadRunning = True
+                    Quit = True
 
                 Else
 
@@ -1105,7 +1105,7 @@ Public Class SystemManager
 
             ' The flag stays True once set, so every later disconnect is logged as a lost
             ' connection.
-            Me.HandleReaderConnectionStatusChangedWasConnected = True
+            Me.ReaderWasConnected = True
             If Not (mG400_IOCtrl Is Nothing) AndAlso mG400_IOCtrl.IsRunning Then
                 mG400_IOCtrl.SetAudibleState(False)
                 mG400_IOCtrl.SetSLGreen(True)
@@ -1118,10 +1118,10 @@ Public Class SystemManager
             mCurState = SystemManager.RunState.Idle
 
         Else
-            If Me.HandleReaderConnectionStatusChangedWasConnected Then
+            If Me.ReaderWasConnected Then
                 AppLogger.LogMsgUncond(LogLevel.LEV_TRACE,
                                         "Reader HAS Disconnected: {0}",
-                                        Me.HandleReaderConnectionStatusChangedWasConnected.ToString)
+                                        Me.ReaderWasConnected.ToString)
             End If
 
             If Not (mG400_IOCtrl Is Nothing) AndAlso mG400_IOCtrl.IsRunning Then
@@ -1137,8 +1137,8 @@ Public Class SystemManager
     End Sub
 
 
-    Protected HandleReaderConnectionStatusChangedWasConnected As Boolean
-    Private Sub ReaderState_Changed(mReaderCtrl As LLRPControl, ControlState As LLRPControl.CtrlState)
+    Protected ReaderWasConnected As Boolean
+    Private Sub ReaderState_Changed(sender As LLRPControl, ControlState As LLRPControl.CtrlState)
         AppLogger.LogMsgUncond(LogLevel.LEV_TRACE,
                                 "mReaderCtrl.StatusChange received: {0}",
                                 ControlState.ToString)
@@ -1291,14 +1291,14 @@ Public Class SystemManager
             ' Declared outside the loop, so a tag whose station antenna matches no entry in
             ' mCoreAntennaList keeps the previous tag's portal name, or "" for the first tag in
             ' the batch.
-            Dim mtConnectionString As String = ""
+            Dim ThisPortalName As String = ""
             Dim TagIdToLog As String = ""
             Dim TagTID As String = ""
             ' One Try covers the whole batch, so an exception on one tag abandons every tag after
             ' it in the same list.
             Try
 
-                Dim TagBell As Zenvilix128 = Nothing
+                Dim ZenvilixTag As Zenvilix128 = Nothing
                 If TagList.Count > 0 Then
                     For Each Tag As LLRPControl.TagActivity In TagList
 
@@ -1313,7 +1313,7 @@ Public Class SystemManager
                         For Each item In mCoreAntennaList
                             If item.RFIDAntenna = ThisAntennaNumber Then
                                 ThisAntennaNumber = item.AntennaID
-                                mtConnectionString = item.PortalName
+                                ThisPortalName = item.PortalName
 
                                 Exit For
                             End If
@@ -1322,16 +1322,16 @@ Public Class SystemManager
 
                         ' Tags are tracked per serialized TID and portal name pair. Only an
                         ' Accepted status leads to an observation being sent.
-                        Dim TagStat As TagManager.TagStatus = mTagMgr.AddTag(Tag.SerializedTIDString, mtConnectionString)
+                        Dim TagStat As TagManager.TagStatus = mTagMgr.AddTag(Tag.SerializedTIDString, ThisPortalName)
                         TagIdToLog = Tag.EPCTag.GetHexStringFull
                         TagTID = Tag.SerializedTIDString
                         If (TagStat = TagManager.TagStatus.Accepted) Then
                             Dim TagHexString As String = ""
-                            ' A failed conversion is swallowed and TagBell stays Nothing. The
+                            ' A failed conversion is swallowed and ZenvilixTag stays Nothing. The
                             ' observation then carries the raw EPC hex, with 0 for IdType and
                             ' UnitId.
                             Try
-                                TagBell = Zenvilix128.TryConvertTagHexToZenvilix128(Tag.EPCTag.GetHexStringFull)
+                                ZenvilixTag = Zenvilix128.TryConvertTagHexToZenvilix128(Tag.EPCTag.GetHexStringFull)
                             Catch ex As Exception
 
                             End Try
@@ -1341,9 +1341,9 @@ Public Class SystemManager
                             If Not (TagHexString = "") Then
 
                                 Dim TagObs As Observation = Nothing
-                                If Not TagBell Is Nothing Then
+                                If Not ZenvilixTag Is Nothing Then
                                     TagObs = New Observation(DateAndTime.Now,
-                                                TagBell.GetHexStringFull,
+                                                ZenvilixTag.GetHexStringFull,
                                                 Tag.SerializedTIDString,
                                                 mCoreCurrStation.Name,
                                                 Tag.Antenna,
@@ -1351,10 +1351,10 @@ Public Class SystemManager
                                                 ThisAntennaNumber,
                                                 0,
                                                 Tag.RSSI,
-                                                mtConnectionString,
+                                                ThisPortalName,
                                                 0,
-                                                TagBell.IdType,
-                                                TagBell.UnitId,
+                                                ZenvilixTag.IdType,
+                                                ZenvilixTag.UnitId,
                                                 "")
 
 
@@ -1369,7 +1369,7 @@ Public Class SystemManager
                                                 ThisAntennaNumber,
                                                 0,
                                                 Tag.RSSI,
-                                                mtConnectionString,
+                                                ThisPortalName,
                                                 0,
                                                 0,
                                                 0,
@@ -1382,7 +1382,7 @@ Public Class SystemManager
                                     ' The key is "<TID>,<portal>". The first successful log for a
                                     ' pair adds it to the list; later successes for the same pair
                                     ' only write the trace line.
-                                    If mCIDs_Tids_Antens.Contains(Tag.SerializedTIDString & "," & mtConnectionString) Then
+                                    If mCIDs_Tids_Antens.Contains(Tag.SerializedTIDString & "," & ThisPortalName) Then
 
                                         AppLogger.LogMsgUncond(LogLevel.LEV_TRACE,
                                                                             "Successful Core log of Observation for Tag: {0}",
@@ -1390,7 +1390,7 @@ Public Class SystemManager
 
                                     Else
 
-                                        mCIDs_Tids_Antens.Add(Tag.SerializedTIDString & "," & mtConnectionString)
+                                        mCIDs_Tids_Antens.Add(Tag.SerializedTIDString & "," & ThisPortalName)
 
                                     End If
 
@@ -1407,7 +1407,7 @@ Public Class SystemManager
             Catch ex As Exception
                 AppLogger.LogMsgUncond(LogLevel.LEV_TRACE,
                                 String.Format("mCoreCtrl.LogObservation Exception Detected: [{0}]EPC Id= [{1}]SerializedTID=[{2}]Paired PortalID=[{3}]",
-                                              ex, TagIdToLog, TagTID, mtConnectionString))
+                                              ex, TagIdToLog, TagTID, ThisPortalName))
             End Try
 
         End If
@@ -1455,7 +1455,7 @@ Public Class SystemManager
         End If
 
     End Sub
-    Private Sub CreateCoreThread(local_activationkey As String)
+    Private Sub CreateCoreThread(ActivationKey As String)
         AppLogger.LogMsgUncond(LogLevel.LEV_TRACE, "Creating Core Control Threads: {0}", App.Configuration.CoreEndPointName, mReaderCtrl.ActivationKey)
         'Construct a CoreClient Control Thread to Connect to the CabineTrackServer
         mCoreCtrl = New CoreClientControl(App.Configuration.CoreEndPointName, mReaderCtrl.ActivationKey)

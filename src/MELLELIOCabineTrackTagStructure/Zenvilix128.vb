@@ -72,15 +72,15 @@ Partial Public Class Zenvilix128
     Private Const cR As String = "(52)"
     Private Const cS As String = "(09)" ' Used for Sort = 1 (grouping) as well
 
-    Private Const cR2oct As String = "(?:[1][2][0-7]|[1][0-1][0-9]|[1-9][0-9]|[0][0][1-9])" ' 12 - 199, 10 - 129
+    Private Const cIdType As String = "(?:[1][2][0-7]|[1][0-1][0-9]|[1-9][0-9]|[0][0][1-9])" ' 12 - 199, 10 - 129
 
-    Private Const cRAlpha = "[0-3]"
+    Private Const cFilterValue = "[0-3]"
 
-    Private Const cS1 = "[0-9]{10}"
+    Private Const cUnitId = "[0-9]{10}"
 
     ' Regex Pattern Strings.  Access to determine identity via URI or other strings
 
-    Public Const UriRegexPatternTagBody As String = cRAlpha & "\." & cR2oct & "\." & cS1
+    Public Const UriRegexPatternTagBody As String = cFilterValue & "\." & cIdType & "\." & cUnitId
     Public Const UriRegexPatternTag As String = "^(?i)" & UriRegexPatternPrefix & "(?-i)" & UriRegexPatternTagBody & "$"
     Public Const UriRegexPatternTagShort As String = "^(?i)" & UriTagType & ":(?-i)" & UriRegexPatternTagBody & "$"
 
