@@ -269,21 +269,20 @@ Public Class LLRPControl
     End Sub
 
     Public Sub SetAntennaConfiguration(AntennaId As Integer, Enabled As Boolean, TxPower_dBm As Double, RxSensitivity_dBm As Integer)
-        Dim antId As Integer = AntennaId
         ' An existing entry is updated in place, so objects already returned by
         ' GetAntennaConfig see the new values.
         If mAntennaConfig.Contains(AntennaId) Then
             Dim existing As AntennaControl = DirectCast(mAntennaConfig(AntennaId), AntennaControl)
-            existing.AntId = CUShort(antId)
-            existing.RFIDAntenna = CUShort(antId)
+            existing.AntId = CUShort(AntennaId)
+            existing.RFIDAntenna = CUShort(AntennaId)
             existing.Enabled = Enabled
             existing.TxPower_dBm = TxPower_dBm
             existing.RxSensitivity_dBm = RxSensitivity_dBm
             Return
         End If
         Dim antenna As New AntennaControl()
-        antenna.AntId = CUShort(antId)
-        antenna.RFIDAntenna = CUShort(antId)
+        antenna.AntId = CUShort(AntennaId)
+        antenna.RFIDAntenna = CUShort(AntennaId)
         antenna.Enabled = Enabled
         ' New antennas start inactive. Only Enabled decides whether BuildROSpec uses them.
         antenna.Active = False
@@ -298,11 +297,7 @@ Public Class LLRPControl
     Public Function GetAntennaTxPower(AntennaId As Integer) As Double
         Dim txPower As Double
         If mAntennaConfig.Contains(AntennaId) Then
-            If mAntennaConfig.Contains(AntennaId) Then
-                txPower = DirectCast(mAntennaConfig(AntennaId), AntennaControl).TxPower_dBm
-            Else
-                txPower = 0
-            End If
+            txPower = DirectCast(mAntennaConfig(AntennaId), AntennaControl).TxPower_dBm
         Else
             txPower = 0
         End If
@@ -312,11 +307,7 @@ Public Class LLRPControl
     Public Function GetAntennaRxSensitivity(AntennaId As Integer) As Integer
         Dim rxSensitivity As Integer
         If mAntennaConfig.Contains(AntennaId) Then
-            If mAntennaConfig.Contains(AntennaId) Then
-                rxSensitivity = DirectCast(mAntennaConfig(AntennaId), AntennaControl).RxSensitivity_dBm
-            Else
-                rxSensitivity = 0
-            End If
+            rxSensitivity = DirectCast(mAntennaConfig(AntennaId), AntennaControl).RxSensitivity_dBm
         Else
             rxSensitivity = 0
         End If
@@ -798,8 +789,7 @@ Public Class LLRPControl
         mLLRPComm.SendMessage(Of Message)(request, response, errorMsg)
         Dim success As Boolean = False
         If response IsNot Nothing Then
-            Dim extensionsResponse As Impinj.IMPINJ_ENABLE_EXTENSIONS_RESPONSE = Nothing
-            extensionsResponse = TryCast(response, Impinj.IMPINJ_ENABLE_EXTENSIONS_RESPONSE)
+            Dim extensionsResponse As Impinj.IMPINJ_ENABLE_EXTENSIONS_RESPONSE = TryCast(response, Impinj.IMPINJ_ENABLE_EXTENSIONS_RESPONSE)
             If extensionsResponse IsNot Nothing Then
                 If extensionsResponse.LLRPStatus.StatusCode = StatusCode.M_Success Then
                     success = True
@@ -857,7 +847,7 @@ Public Class LLRPControl
         If mLLRPComm.GetReaderCapabilities(GetReaderCapabilitiesRequestedData.All, parameters) Then
             For Each param As Parameter In parameters
                 Select Case param.Type
-                    Case 137
+                    Case ParameterType.GeneralDeviceCapabilities
                         Dim deviceCaps As GeneralDeviceCapabilities = DirectCast(param, GeneralDeviceCapabilities)
                         mMfrNameCode = deviceCaps.DeviceManufacturerName
                         mModelNameCode = deviceCaps.ModelName
@@ -866,25 +856,25 @@ Public Class LLRPControl
                         ' having 18.
                         mNumAntennas = Math.Min(CInt(deviceCaps.MaxNumberOfAntennaSupported), MAX_ANTENNAS)
                         For Each subParam As Parameter In deviceCaps.SubParameters
-                            If subParam.Type = 139 Then
+                            If subParam.Type = ParameterType.ReceiveSensitivityTableEntry Then
                                 Dim sensitivityEntry As ReceiveSensitivityTableEntry = DirectCast(subParam, ReceiveSensitivityTableEntry)
                                 mRxSensitivityList.Add(sensitivityEntry.Index, sensitivityEntry.ReceiveSensitivityValue)
                             End If
                         Next
-                    Case 143
+                    Case ParameterType.RegulatoryCapabilities
                         Dim regulatoryCaps As RegulatoryCapabilities = DirectCast(param, RegulatoryCapabilities)
                         For Each subParam As Parameter In regulatoryCaps.SubParameters
-                            If subParam.Type = 144 Then
+                            If subParam.Type = ParameterType.UHFBandCapabilities Then
                                 Dim bandCaps As UHFBandCapabilities = DirectCast(subParam, UHFBandCapabilities)
                                 For Each bandParam As Parameter In bandCaps.SubParameters
-                                    If bandParam.Type = 145 Then
+                                    If bandParam.Type = ParameterType.TransmitPowerLevelTableEntry Then
                                         Dim powerEntry As TransmitPowerLevelTableEntry = DirectCast(bandParam, TransmitPowerLevelTableEntry)
                                         mTxPowerList.Add(powerEntry.Index, powerEntry.TransmitPowerValue)
                                     End If
                                 Next
                             End If
                         Next
-                    Case 1023
+                    Case ParameterType.Custom
                         Dim subtype As UInteger = DirectCast(param, CustomParameter).ParameterSubtype
                         If subtype = 29UI Then
                             mRdrCap.DetailedVersion = DirectCast(param, Impinj.ImpinjDetailedVersion)
@@ -932,8 +922,7 @@ Public Class LLRPControl
         mLLRPComm.SendMessage(setConfig, response)
         Dim success As Boolean = False
         If response IsNot Nothing Then
-            Dim configResponse As SET_READER_CONFIG_RESPONSE = Nothing
-            configResponse = TryCast(response, SET_READER_CONFIG_RESPONSE)
+            Dim configResponse As SET_READER_CONFIG_RESPONSE = TryCast(response, SET_READER_CONFIG_RESPONSE)
             If configResponse IsNot Nothing Then
                 If configResponse.LLRPStatus.StatusCode = StatusCode.M_Success Then
                     success = True
@@ -1012,18 +1001,18 @@ Public Class LLRPControl
         For Each param As Parameter In ReaderEventNtfData.SubParameters
             Dim eventText As String = Nothing
             Select Case param.Type
-                Case 249
+                Case ParameterType.ROSpecEvent
                     Dim roSpecEvt As ROSpecEvent = DirectCast(param, ROSpecEvent)
                     eventText = String.Format("", roSpecEvt.ROSpecID, roSpecEvt.EventType, roSpecEvt.PreemptingROSpecID)
                     If roSpecEvt.ROSpecID = mROSpec.ROSpecID AndAlso roSpecEvt.EventType = ROSpecEventType.End_Of_ROSpec Then
                     End If
-                Case 255
+                Case ParameterType.AntennaEvent
                     Dim antennaEvt As AntennaEvent = DirectCast(param, AntennaEvent)
                     eventText = String.Format("", antennaEvt.AntennaID, antennaEvt.EventType)
-                Case 256
+                Case ParameterType.ConnectionAttemptEvent
                     Dim attemptEvt As ConnectionAttemptEvent = DirectCast(param, ConnectionAttemptEvent)
                     eventText = String.Format("", attemptEvt.Status)
-                Case 257
+                Case ParameterType.ConnectionCloseEvent
                     Dim closeEvt As ConnectionCloseEvent = DirectCast(param, ConnectionCloseEvent)
                     eventText = String.Format("")
                 Case 254
@@ -1171,10 +1160,6 @@ Public Class LLRPControl
                         Case ParameterType.SpecIndex
                         Case ParameterType.ClientRequestOpSpecResult
                         Case ParameterType.AccessSpecID
-                            Dim accessSpecParam As AccessSpecID = TryCast(param, AccessSpecID)
-                            If accessSpecParam IsNot Nothing Then
-                                Dim accessSpecValue As UInteger = accessSpecParam.AccessSpecID
-                            End If
                         Case ParameterType.EPCData
                             ' EPC96 and EPCData both feed epcWords. Whichever appears last in
                             ' the entry wins. With neither, epc stays Nothing and is still
@@ -1208,7 +1193,7 @@ Public Class LLRPControl
                     Case CtrlState.Idle
                         Return
                     Case CtrlState.Running, CtrlState.RunningQuickScan, CtrlState.RunningMusterScan
-                        Dim activity As New TagActivity(CType(epc, TDS.EPCMemory), CInt(tagAntenna), tagRssi, serializedTidList)
+                        Dim activity As New TagActivity(epc, tagAntenna, tagRssi, serializedTidList)
                         activity.RSSI = tagRssi
                         If mInventorySeenList IsNot Nothing Then
                             ' The de-duplication key is the serialized TID text. A tag without
@@ -1229,7 +1214,6 @@ Public Class LLRPControl
                     ' Tags from the whole batch that pass the filter go out in one
                     ' TagsObserved event. Nothing is raised when the filter removes them all.
                     If observedTags.Count > 0 Then
-                        Dim timeStamp As String = Now.Hour.ToString() & "" & Now.Minute.ToString() & "" & Now.Second.ToString() & "" & Now.Millisecond.ToString()
                         HandleProductTags(observedTags)
                     End If
             End Select
@@ -1454,7 +1438,6 @@ Public Class LLRPControl
                     End If
                 End If
             Catch ex As Exception
-                Dim message As String = ex.Message
                 text = Nothing
             End Try
             Return text
@@ -1485,7 +1468,7 @@ Public Class LLRPControl
         End Sub
 
         Public Sub New(Tag As TDS.EPCEncoding, Ant As Integer, RSSI As SByte)
-            Me.New(CType(Tag, TDS.EPCMemory), Ant, RSSI, Nothing, Nothing)
+            Me.New(Tag, Ant, RSSI, Nothing, Nothing)
         End Sub
 
         Public Sub New(Tag As TDS.EPCMemory, Ant As Integer, RSSI As SByte, SerializedTID As ArrayList)

@@ -405,7 +405,7 @@ Public Class SystemManager
         AppLogger.LogMsgUncond(LogLevel.LEV_TRACE, "tmrStackLightOn.ElapsedStackLight_EnterIsOff: {0}", Me.StackLight_EnterIsOff.ToString)
         AppLogger.LogMsgUncond(LogLevel.LEV_TRACE, "tmrStackLightOn.ElapsedStackLight_ExitIsOff: {0}", Me.StackLight_ExitIsOff.ToString)
         ' Disarmed first so the 1600 ms period does not fire again until another blink rearms it.
-        Me.tmrStackLightOn.Change(-1, -1)
+        Me.tmrStackLightOn.Change(Timeout.Infinite, Timeout.Infinite)
         If Me.StackLight_EnterIsOff Then
             Me.HandleStackLight_WalkThru(SystemManager.SysEventCode.StackLightON_OFF, OUTPUTS.OUTPUT0)
         End If
@@ -704,7 +704,6 @@ Public Class SystemManager
                     Case RunState.Running
                         Select Case Ev.EventCode
                             Case SysEventCode.TagRead
-                                Dim NowAsString As String = Now.Hour.ToString() + ":" + Now.Minute.ToString + ":" + Now.Second.ToString + "." + Now.Millisecond.ToString()
                                 Me.HandleTagRead(Ev.Data)
                             Case SysEventCode.RFIDConnectionStatusChanged
                                 Me.HandleReaderConnectionStatusChanged(Ev.Data)
@@ -798,8 +797,6 @@ Public Class SystemManager
 #Region "Extended Functionality"
 
     Protected Sub InitManager()
-
-        Dim VerStr As String = System.Reflection.Assembly.GetExecutingAssembly.GetName.Version.ToString
 
         AppLogger.LogMsgUncond(LogLevel.LEV_TRACE,
                               "Initialize SystemManager Object")
@@ -1423,7 +1420,7 @@ Public Class SystemManager
         App.Configuration.AntTxPower_dBm = ""
         App.Configuration.AntRxSens_dBm = ""
         App.Configuration.AntEnabled = ""
-        If StnAntennas Is Nothing = False AndAlso StnAntennas.Count > 0 Then
+        If StnAntennas IsNot Nothing AndAlso StnAntennas.Count > 0 Then
             For Each item As AntennaMaster In StnAntennas
                 ' Dictionary.Add throws if two items share an AntennaID.
                 Me.StnAntenna.Add(String.Format("{0}", item.AntennaID), item.AntennaID)
@@ -1476,7 +1473,7 @@ Public Class SystemManager
             ' AuthReply.ErrMsg is read before the Nothing check below, so a Nothing reply throws
             ' here and is logged by the Catch in ProcessEvent.
             AppLogger.LogMsgUncond(LogLevel.LEV_TRACE, "SystemManager.HandleCoreAuthChange Event : {0}", AuthReply.ErrMsg)
-            If AuthReply Is Nothing = False Then
+            If AuthReply IsNot Nothing Then
                 'Decide whether the station is good to go.
                 If AuthReply.IsError Then
 
@@ -1544,13 +1541,10 @@ Public Class SystemManager
             ' Antennas are reprogrammed only after a successful authentication has set both
             ' values. Stn_Ants only has to be non-Nothing here; the antennas themselves come from
             ' mCoreAntennaList.
-            If (Stn_Ants Is Nothing = False AndAlso AuthReply_Token Is Nothing = False) Then
+            If (Stn_Ants IsNot Nothing AndAlso AuthReply_Token IsNot Nothing) Then
 
                 StnAntennas = New ArrayList
                 StnPortals = New Hashtable
-
-                Dim Antennas() As String = Stn_Ants.Split(","c)
-
 
                 AppLogger.LogMsgUncond(LogLevel.LEV_TRACE, "Station001.Antenna Assigned To: {0}", mCoreCurrStation.Name)
 

@@ -247,25 +247,19 @@ Partial Public Class Zenvilix128
             HexString = FilterValueToGen2PC(FilterValues.SingleItem).ToString("X4") & HexString
         End If
         AppLogger.LogMsg(LogLevel.Verbose, "Parsing tag hex: " & HexString)
-        Dim EpcEncoding As RenleTro.RFID.EPCglobal.TDS.epcEncoding = Nothing
-        Dim CabineTrackTag As Zenvilix128 = Nothing
-        EpcEncoding = TryConvertTagHexToEPCEncoding(HexString)
+        Dim EpcEncoding As RenleTro.RFID.EPCglobal.TDS.EPCEncoding = TryConvertTagHexToEPCEncoding(HexString)
         If EpcEncoding IsNot Nothing Then
             AppLogger.LogMsgUncond(LogLevel.Verbose, "TryConvertTagHexToEPCEncoding: " & EpcEncoding.ProtocolControl.ToString)
             AppLogger.LogMsgUncond(LogLevel.Verbose, "TryConvertTagHexToEPCEncoding: " & EpcEncoding.GetEPCData.ToString)
-            CabineTrackTag = TryCast(EpcEncoding, Zenvilix128)
         End If
-        If CabineTrackTag IsNot Nothing Then
-            Return CabineTrackTag
-        End If
-        Return Nothing
+        Return TryCast(EpcEncoding, Zenvilix128)
     End Function
 
     Public Shared Function TryConvertTagDataToEPCEncoding(ByVal Gen2PC As UShort, ByVal EPCData() As UShort) As EPCEncoding
         Try
             ' Four hex digits for the PC, then four per data word with no separator. One PC
             ' plus eight words gives 36 digits.
-            Dim DataHex As String = Gen2PC.ToString("X4") & "" & ArrayEx.AsString(EPCData, "X4", "")
+            Dim DataHex As String = Gen2PC.ToString("X4") & ArrayEx.AsString(EPCData, "X4", "")
             Dim Encoding As EPCEncoding = Nothing
             ' The Boolean result is not checked. Callers see whatever Encoding holds
             ' afterwards, and any exception becomes Nothing.
@@ -313,11 +307,7 @@ Partial Public Class Zenvilix128
             Dim BodyParts() As String = URIParts(4).Split("."c)
             Dim IdType As UShort = CUShort(BodyParts(1))
             Dim UnitId As UInteger = CUInt(BodyParts(2))
-            Try
-                Return New Zenvilix128(CInt(IdType), CInt(UnitId))
-            Catch ex As Exception
-                Throw ex
-            End Try
+            Return New Zenvilix128(CInt(IdType), CInt(UnitId))
         Else
             Throw New EPCUriInvalidException(EncodingScheme, Uri)
         End If
@@ -357,21 +347,21 @@ Partial Public Class Zenvilix128
     End Function
 
     Protected Overloads Shared Sub ValidateFilterValue(ByVal FilterValue As FilterValues)
-        If FilterValue < &H0 Or FilterValue > &H7 Then
-            Throw New EPCFieldOutOfRangeException(EncodingScheme, "Filter Value", FilterValue, CByte(&H0), CByte(&H7))
+        If FilterValue < MinFilterValue Or FilterValue > MaxFilterValue Then
+            Throw New EPCFieldOutOfRangeException(EncodingScheme, "Filter Value", FilterValue, MinFilterValue, MaxFilterValue)
         End If
     End Sub
 
     Protected Overloads Shared Function IsIdTypeValid(ByVal IdType As Short) As Boolean
         ' Must be nonzero and fit in 7 bits. For example, 5 passes, while &H80 fails because
         ' the mask drops it to 0.
-        Return IdType <> 0 And IdType = (IdType And &H7F)
+        Return IdType <> 0 And IdType = (IdType And MaxIDType)
     End Function
 
     Protected Overloads Shared Function IsUnitIdValid(ByVal UnitId As Integer) As Boolean
         ' Same rule for 30 bits. &H40000000 fails, and a negative value fails because masking
         ' clears its sign bit.
-        Return UnitId <> 0 And UnitId = (UnitId And &H3FFFFFFF)
+        Return UnitId <> 0 And UnitId = (UnitId And MaxUnitId)
     End Function
 
     Public Shared Function IsValidGen2PC(ByVal Gen2PC As UShort) As Boolean
