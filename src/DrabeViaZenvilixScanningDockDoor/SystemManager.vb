@@ -209,7 +209,7 @@ Public Class SystemManager
         tmrStackLightOn = New System.Threading.Timer(New TimerCallback(AddressOf tmrStackLightOn_Callback), Nothing, Timeout.Infinite, Timeout.Infinite)
         StnAntenna = New Dictionary(Of String, String)
         StnAntennas = New ArrayList
-        mCIDs_Tids_Antens = New List(Of String)
+        mLoggedTidPortals = New List(Of String)
     End Sub
 
 #End Region
@@ -980,7 +980,7 @@ Public Class SystemManager
     Protected mCoreAntennaList As List(Of AntennaMaster)
     Private StnAntenna As Dictionary(Of String, String)
     Protected Shared mTagMgr As TagManager
-    Private mCIDs_Tids_Antens As List(Of String)
+    Private mLoggedTidPortals As List(Of String)
     Private Shared mLastStatusMsg As String = Nothing
 
     ''' <summary>
@@ -1379,7 +1379,7 @@ Public Class SystemManager
                                     ' The key is "<TID>,<portal>". The first successful log for a
                                     ' pair adds it to the list; later successes for the same pair
                                     ' only write the trace line.
-                                    If mCIDs_Tids_Antens.Contains(Tag.SerializedTIDString & "," & ThisPortalName) Then
+                                    If mLoggedTidPortals.Contains(Tag.SerializedTIDString & "," & ThisPortalName) Then
 
                                         AppLogger.LogMsgUncond(LogLevel.LEV_TRACE,
                                                                             "Successful Core log of Observation for Tag: {0}",
@@ -1387,7 +1387,7 @@ Public Class SystemManager
 
                                     Else
 
-                                        mCIDs_Tids_Antens.Add(Tag.SerializedTIDString & "," & ThisPortalName)
+                                        mLoggedTidPortals.Add(Tag.SerializedTIDString & "," & ThisPortalName)
 
                                     End If
 
