@@ -258,13 +258,6 @@ Public Class LLRPControl
     End Function
 
     Public Sub SetAntennaConfiguration(Config As AntennaConfig)
-        If mAntennaConfig.Contains(Config.AntennaId) Then
-            Dim existing As AntennaControl = DirectCast(mAntennaConfig(Config.AntennaId), AntennaControl)
-            existing.TxPower_dBm = Config.TxPower_dBm
-            existing.RxSensitivity_dBm = Config.RxSens_dBm
-            existing.Enabled = Config.Enabled
-            Return
-        End If
         SetAntennaConfiguration(Config.AntennaId, Config.Enabled, Config.TxPower_dBm, Config.RxSens_dBm)
     End Sub
 
